@@ -68,6 +68,13 @@ Partial Public MustInherit Class GraphicObject
         Return (rect.Contains(bounds))
     End Function
 
+    ''' <summary>
+    ''' Every constructor starts here: an object sizes itself (AutoSize) until a size is given.
+    ''' </summary>
+    Protected Sub New()
+        m_AutoSize = True
+    End Sub
+
     Protected Sub New(ByVal graphicPosition As Point)
         MyClass.New()
         SetPosition(graphicPosition)

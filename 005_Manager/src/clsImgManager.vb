@@ -281,7 +281,7 @@ Public Class clsImgManager
             If arrManagment.Item(frame) Is Nothing Then
 
                 bmpImage.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, frame)
-                page = CType(bmpImage.Clone, Image)
+                page = New Bitmap(bmpImage)
             Else
                 page = CType(arrManagment.Item(frame).clone, Image)
             End If
@@ -301,15 +301,15 @@ Public Class clsImgManager
                 ' set-up for a multiframe tiff.
                 myEncoderParameters.Param(1) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.MultiFrame))
                 SwitchMemory = page
-                ' The MultiFrame save on the first page opens the file. Each later page is
-                ' appended to this same image object with SaveAdd.
-                SwitchMemory.Save(Filename, myCodecInfo, myEncoderParameters)
+                ' The save of the first page writes the file. Each later page is appended to
+                ' it by TiffPages.Append: Mono's GDI+ has no SaveAdd.
+                TiffPages.Save(Filename, SwitchMemory, Compression)
 
             Else
 
                 ' add to a multiframe tiff.
                 myEncoderParameters.Param(1) = New System.Drawing.Imaging.EncoderParameter(tiffEncoder, CLng(System.Drawing.Imaging.EncoderValue.FrameDimensionPage))
-                SwitchMemory.SaveAdd(page, myEncoderParameters)
+                TiffPages.Append(Filename, page, Compression)
 
             End If
 
@@ -326,10 +326,6 @@ Public Class clsImgManager
 
         Next
 
-        myEncoderParameters.Param(1) = New System.Drawing.Imaging.EncoderParameter(tiffEncoder, CLng(System.Drawing.Imaging.EncoderValue.Flush))
-        ' The Flush save flag finishes the multi-frame file. SwitchMemory is Nothing when N_Pages
-        ' is 0, so this call needs at least one page.
-        SwitchMemory.SaveAdd(myEncoderParameters)
 
         'Dispose images to delete from HDD
 
@@ -400,7 +396,7 @@ Public Class clsImgManager
         End If
 
         ' save the page
-        img.Save(Filename, myCodecInfo, myEncoderParameters)
+        TiffPages.Save(Filename, img, Compression)
         Save_Annotations(Filename)
     End Function
 
@@ -507,6 +503,8 @@ Public Class clsImgManager
         Dim CheckI As Integer = 0
 
         M_FilesCollection = M_DirectoryInfo.GetFiles("IMG*")
+        ' The directory lists its files in no set order here: the last by name is the highest.
+        Array.Sort(CType(M_FilesCollection, FileInfo()), Function(f1, f2) String.CompareOrdinal(f1.Name, f2.Name))
         'find the file number inside the string 
         If M_FilesCollection.Length = 0 Then
             ' An empty directory starts numbering at "IMG" followed by ImageMask, i.e.
