@@ -23,7 +23,12 @@ Namespace Global.Interop
             g.Dispose()
 
             Dim result As New Bitmap(w, h, PixelFormat.Format1bppIndexed)
-            If image.HorizontalResolution > 0 Then result.SetResolution(image.HorizontalResolution, image.VerticalResolution)
+            ' Under Mono a bitmap made in memory has no resolution: it gets the 96 dpi it has on Windows.
+            If image.HorizontalResolution > 0 Then
+                result.SetResolution(image.HorizontalResolution, image.VerticalResolution)
+            Else
+                result.SetResolution(96, 96)
+            End If
             Dim srcData As BitmapData = source.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
             Dim dstData As BitmapData = result.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format1bppIndexed)
             Dim srcRow(srcData.Stride - 1) As Byte
