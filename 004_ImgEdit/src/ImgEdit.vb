@@ -72,6 +72,18 @@ Partial Public Class ImgEdit
 
 #Region " Class Constructor "
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+        AddHandler Me.Load, AddressOf ctrlImgEdit_Load
+        AddHandler Me.MouseDown, AddressOf ctrlImgEdit_MouseDown
+        AddHandler Me.MouseMove, AddressOf ctrlImgEdit_MouseMove
+        AddHandler Me.MouseDoubleClick, AddressOf ImgEdit_MouseDoubleClick
+        AddHandler Me.KeyDown, AddressOf ImgEdit_KeyDown
+        m_drawingObjects = New Annotations.GraphicObjectCollection
+        _License = LicenseManager.Validate(Me.GetType(), Me)
+    End Sub
+
     Private Sub CreateManager()
         If Managing Is Nothing Then
             Managing = New Manager.clsImgManager(Me)
@@ -1241,6 +1253,16 @@ Partial Public Class ImgEdit
         ' Draw the reversible frame.
         ControlPaint.DrawReversibleFrame(R, Color.White, FrameStyle.Dashed)
 
+    End Sub
+
+    ''' <summary>
+    ''' The point of the image under the control's point pt, kept inside the image, and where that
+    ''' image point stands on the screen, for ControlPaint.DrawReversibleFrame.
+    ''' </summary>
+    Private Sub GetImageAndScreenPoints(ByVal pt As Point, ByRef imagePoint As Point, ByRef screenPoint As Point)
+        imagePoint.X = CInt(Math.Min(Math.Max((pt.X - Px) / Zoom, 0), DisplayedBitmap.Width - 1))
+        imagePoint.Y = CInt(Math.Min(Math.Max((pt.Y - Py) / Zoom, 0), DisplayedBitmap.Height - 1))
+        screenPoint = Me.PointToScreen(New Point(CInt(imagePoint.X * Zoom + Px), CInt(imagePoint.Y * Zoom + Py)))
     End Sub
 
     Private Sub NormalizePoints(ByRef pt1 As Point, ByRef pt2 As Point)
@@ -2973,6 +2995,13 @@ Partial Public Class ImgEdit
 
 #Region " PDF Convertion "
 
+    ''' <summary>The bitmap as a PNG, the form in which PDFsharp takes an image.</summary>
+    Private Shared Function PngStream(ByVal image As Bitmap) As MemoryStream
+        PngStream = New MemoryStream
+        image.Save(PngStream, ImageFormat.Png)
+        PngStream.Position = 0
+    End Function
+
     Public Sub Export_To_PDF(ByVal Output As String, ByVal IsMultipage As Boolean, ByVal WithAnnotations As Boolean, Optional ByVal SelectedPage As Boolean = False)
 
         'Verify if the file is a TIFF or is a non-multipaged Image
@@ -3071,7 +3100,7 @@ Partial Public Class ImgEdit
                 pdf_pag.Width = PdfSharp.Drawing.XUnit.FromCentimeter(width)
 
                 Dim gfx_pag As PdfSharp.Drawing.XGraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(pdf_pag)
-                gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(exportbitmap), 0, 0)
+                gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromStream(PngStream(exportbitmap)), 0, 0)
 
                 arrManagment.Item(z) = Nothing
                 RaiseEvent SaveMultipageProgress(totalpages - 1, z)
@@ -3137,7 +3166,7 @@ Partial Public Class ImgEdit
                         pdf_pag.Width = PdfSharp.Drawing.XUnit.FromCentimeter(width)
 
                         Dim gfx_pag As PdfSharp.Drawing.XGraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(pdf_pag)
-                        gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(exportbitmap), 0, 0)
+                        gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromStream(PngStream(exportbitmap)), 0, 0)
 
                         pdf_Doc.Save(Output)
 
@@ -3158,7 +3187,7 @@ Partial Public Class ImgEdit
                         pdf_pag.Width = PdfSharp.Drawing.XUnit.FromCentimeter(width)
 
                         Dim gfx_pag As PdfSharp.Drawing.XGraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(pdf_pag)
-                        gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(exportbitmap), 0, 0)
+                        gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromStream(PngStream(exportbitmap)), 0, 0)
 
                         pdf_Doc1.Save(Output)
 
@@ -3204,7 +3233,7 @@ Partial Public Class ImgEdit
                 pdf_pag.Width = PdfSharp.Drawing.XUnit.FromCentimeter(width)
 
                 Dim gfx_pag As PdfSharp.Drawing.XGraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(pdf_pag)
-                gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(exportbitmap), 0, 0)
+                gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromStream(PngStream(exportbitmap)), 0, 0)
 
                 pdf_Doc.Save(Output)
 
@@ -3377,7 +3406,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New TextGraphic(Selection_Rectangle.X, Selection_Rectangle.Y, Note_Text, Note_Font, Note_Color, Me)
+        Dim obj As New TextGraphic(Selection_Rectangle.Location, Note_Text, Note_Font, Note_Color, Me)
         obj.Rotation = 0
 
         'Line Width
@@ -3422,7 +3451,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New StampGraphic(Selection_Rectangle.X, Selection_Rectangle.Y, Stamp_Text, Stamp_Font, Stamp_Color, Me)
+        Dim obj As New StampGraphic(Selection_Rectangle.Location, Stamp_Text, Stamp_Font, Stamp_Color, Me)
 
         obj.Rotation = Stamp_Rotation
         obj.Fill = False
@@ -3455,7 +3484,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New LineGraphic(Start_PosX, Start_PosY, Final_PosX, Final_PosY, Line_Width, Line_Color, Me)
+        Dim obj As New LineGraphic(New Point(Start_PosX, Start_PosY), New Point(Final_PosX, Final_PosY), Line_Width, Line_Color, Me)
         obj.Rotation = 0
 
         graphic = obj
@@ -3482,7 +3511,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New ArrowGraphic(Start_PosX, Start_PosY, Final_PosX, Final_PosY, Line_Width, Line_Color, Me)
+        Dim obj As New ArrowGraphic(New Point(Start_PosX, Start_PosY), New Point(Final_PosX, Final_PosY), Line_Width, Line_Color, Me)
         obj.Rotation = 0
 
         graphic = obj
@@ -3509,7 +3538,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New HighlightGraphic(PosX, PosY, Width, Height, Me)
+        Dim obj As New HighlightGraphic(New Point(PosX, PosY), New Size(Width, Height), Me)
 
         obj.LineWidth = Line_Width
         obj.LineColor = Line_Color
@@ -3543,7 +3572,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New HighlightGraphic(PosX, PosY, Width, Height, Me)
+        Dim obj As New HighlightGraphic(New Point(PosX, PosY), New Size(Width, Height), Me)
 
         obj.LineWidth = Line_Width
         obj.LineColor = Line_Color
@@ -3577,7 +3606,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New EllipseGraphic(PosX, PosY, Width, Height, Me)
+        Dim obj As New EllipseGraphic(New Point(PosX, PosY), New Size(Width, Height), Me)
 
         obj.LineWidth = Line_Width
         obj.LineColor = Line_Color
@@ -3624,7 +3653,7 @@ Partial Public Class ImgEdit
         End Try
 
 
-        Dim obj As New EmbeddedImageGraphic(Selection_Rectangle.X, Selection_Rectangle.Y, tempImage.Clone, Me)
+        Dim obj As New EmbeddedImageGraphic(Selection_Rectangle.Location, tempImage.Clone, Me)
         tempImage.Dispose()
         tempImage = Nothing
 
@@ -4730,7 +4759,7 @@ Partial Public Class ImgEdit
             Decoder.Close()
 
             replyVal = ""
-            replyVal = Text.Encoding.UTF8.GetString(decryptedBytes)
+            replyVal = System.Text.Encoding.UTF8.GetString(decryptedBytes)
 
 
             If LicenseType = LicenseUsageMode.Designtime Then
