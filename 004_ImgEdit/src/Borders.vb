@@ -34,6 +34,7 @@ Friend Class Borders
 
         Dim area As New Rectangle(left, top, right - left + 1, bottom - top + 1)
         Dim result As New Bitmap(area.Width, area.Height, PixelFormat.Format24bppRgb)
+        result.SetResolution(image.HorizontalResolution, image.VerticalResolution)
         g = Graphics.FromImage(result)
         g.DrawImage(page, New Rectangle(0, 0, area.Width, area.Height), area, GraphicsUnit.Pixel)
         g.Dispose()

@@ -348,6 +348,7 @@ Namespace Filters
 
         Friend Function Apply(ByVal image As Bitmap) As Bitmap
             Dim result As New Bitmap(image.Width, image.Height, PixelFormat.Format24bppRgb)
+            result.SetResolution(image.HorizontalResolution, image.VerticalResolution)
             Dim g As Graphics = Graphics.FromImage(result)
             g.DrawImage(image, 0, 0, image.Width, image.Height)
             g.Dispose()

@@ -514,6 +514,8 @@ Partial Public Class ImgEdit
         End If
 
         If OriginalBitmap Is Nothing Then Exit Sub
+        ' Under Mono a BMP or JPEG file may be read with no resolution: it gets Windows' 96 dpi.
+        If OriginalBitmap.HorizontalResolution = 0 Then OriginalBitmap.SetResolution(96, 96)
 
         'Get the information of current image
         IsMultipage = Managing.IsMultipage(OriginalBitmap)
@@ -568,6 +570,9 @@ Partial Public Class ImgEdit
         If Not Image Is Nothing Then
 
             OriginalBitmap = New Bitmap(Image)
+            ' Under Mono a bitmap made in memory has no resolution, which SetResolution refuses
+            ' further on; it gets the 96 dpi it has on Windows.
+            If OriginalBitmap.HorizontalResolution = 0 Then OriginalBitmap.SetResolution(96, 96)
 
             'Get the information of current image
             IsMultipage = Managing.IsMultipage(OriginalBitmap)
@@ -1696,6 +1701,7 @@ Partial Public Class ImgEdit
 
         'Lets to Draw the New Resized image
         Dim tmpBitmap As New Bitmap(NewImageWidth, NewImageHeight)
+        tmpBitmap.SetResolution(m_Bitmap.HorizontalResolution, m_Bitmap.VerticalResolution)
         Dim g As Graphics = Graphics.FromImage(tmpBitmap)
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         g.DrawImage(m_Bitmap, 0, 0, NewImageWidth, NewImageHeight)
@@ -1750,6 +1756,7 @@ Partial Public Class ImgEdit
 
         'Lets to Draw the New Resized image
         Dim FinalBitmap As New Bitmap(ImageWidth, ImageHeight)
+        FinalBitmap.SetResolution(m_Bitmap.HorizontalResolution, m_Bitmap.VerticalResolution)
         Dim g As Graphics = Graphics.FromImage(FinalBitmap)
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         g.DrawImage(m_Bitmap, 0, 0, ImageWidth, ImageHeight)
@@ -1833,7 +1840,7 @@ Partial Public Class ImgEdit
 
         'Lets to Draw the New Cropped image
         Dim tmpBitmap As New Bitmap(width, height)
-        bmp_Clr.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+        tmpBitmap.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
         Dim g As Graphics = Graphics.FromImage(tmpBitmap)
         g.DrawImage(bmp_Clr, New Rectangle(0, 0, tmpBitmap.Width, tmpBitmap.Height), startX, startY, tmpBitmap.Width, tmpBitmap.Height, GraphicsUnit.Pixel)
 
@@ -3074,7 +3081,8 @@ Partial Public Class ImgEdit
                 Dim pdf_Doc As New PdfSharp.Pdf.PdfDocument
                 If arrManagment.Item(z) Is Nothing Then
                     bmp.SelectActiveFrame(Imaging.FrameDimension.Page, z)
-                    exportbitmap = CType(bmp.Clone, Bitmap)
+                    exportbitmap = New Bitmap(bmp)
+                    exportbitmap.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
                 Else
                     exportbitmap = CType(arrManagment.Item(z).clone, Bitmap)
                 End If
@@ -3137,8 +3145,10 @@ Partial Public Class ImgEdit
 
                     'Build the Actual page
                     If arrManagment.Item(z) Is Nothing Then
+                        ' Under Mono a clone holds every frame and shows the first: the page is copied.
                         bmp.SelectActiveFrame(Imaging.FrameDimension.Page, z)
-                        exportbitmap = CType(bmp.Clone, Bitmap)
+                        exportbitmap = New Bitmap(bmp)
+                        exportbitmap.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
                     Else
                         exportbitmap = CType(arrManagment.Item(z).clone, Bitmap)
                     End If

@@ -167,6 +167,9 @@ Public Class clsImgManager
         ' source frame selection.
         Imagem.Save(MStream, System.Drawing.Imaging.ImageFormat.Bmp)
         Dim page As System.Drawing.Image = System.Drawing.Image.FromStream(MStream)
+        ' Under Mono the page read back from BMP has no resolution: it takes the source's, or the
+        ' 96 dpi that a bitmap has on Windows.
+        If page.HorizontalResolution = 0 Then CType(page, Bitmap).SetResolution(If(Imagem.HorizontalResolution > 0, Imagem.HorizontalResolution, 96), If(Imagem.VerticalResolution > 0, Imagem.VerticalResolution, 96))
 
         MStream.Flush()
         ' The stream is not closed: an image loaded by FromStream reads from its stream for as
