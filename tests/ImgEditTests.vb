@@ -1,6 +1,7 @@
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.IO
+Imports System.Windows.Forms
 Imports Annotations
 
 Imports Manager
@@ -12,6 +13,32 @@ Imports Xunit
 ''' </summary>
 Public Class EditorUnderTest
     Inherits ImgEdit.ImgEdit
+
+    ''' <summary>Paints the control once, as its window would, so that it knows where the image stands.</summary>
+    Public Sub PaintOnce()
+        Using b As New Bitmap(Width, Height), g As Graphics = Graphics.FromImage(b)
+            OnPaint(New PaintEventArgs(g, ClientRectangle))
+        End Using
+    End Sub
+
+    ''' <summary>The mouse pressed at one point of the control, moved to another and let go.</summary>
+    Public Sub Drag(ByVal button As MouseButtons, ByVal from As Point, ByVal [to] As Point)
+        OnMouseDown(New MouseEventArgs(button, 1, from.X, from.Y, 0))
+        OnMouseMove(New MouseEventArgs(button, 0, [to].X, [to].Y, 0))
+        OnMouseUp(New MouseEventArgs(button, 1, [to].X, [to].Y, 0))
+    End Sub
+
+    Public Sub MoveMouse(ByVal [to] As Point)
+        OnMouseMove(New MouseEventArgs(MouseButtons.None, 0, [to].X, [to].Y, 0))
+    End Sub
+
+    Public Sub DoubleClickAt(ByVal at As Point)
+        OnMouseDoubleClick(New MouseEventArgs(MouseButtons.Left, 2, at.X, at.Y, 0))
+    End Sub
+
+    Public Sub Press(ByVal key As Keys)
+        OnKeyDown(New KeyEventArgs(key))
+    End Sub
 End Class
 
 Public Class ImgEditTests
@@ -44,10 +71,13 @@ Public Class ImgEditTests
     End Sub
 
     <Fact>
-    Public Sub TheControlItselfIsRefusedByItsLicence()
+    Public Sub TheControlAndTheAnnotationsAreRefusedByTheirLicences()
         Dim ex As Exception = Record.Exception(Function() New ImgEdit.ImgEdit)
         Assert.NotNull(ex)
         Assert.Contains("ImgEditLicense", ex.ToString)
+        ex = Record.Exception(Function() New ImgEdit.ImgAnnotations)
+        Assert.NotNull(ex)
+        Assert.Contains("ImgAnnotationsLicense", ex.ToString)
     End Sub
 
     <Fact>

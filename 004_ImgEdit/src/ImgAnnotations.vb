@@ -176,6 +176,7 @@ Imports System.Text
         Elipse = 5
         Line = 6
         Arrow = 7
+        Image = 8
     End Enum
 
     <System.Diagnostics.DebuggerNonUserCode()> Public Sub New(ByVal Container As System.ComponentModel.IContainer)

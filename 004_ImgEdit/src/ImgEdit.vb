@@ -78,6 +78,7 @@ Partial Public Class ImgEdit
         AddHandler Me.Load, AddressOf ctrlImgEdit_Load
         AddHandler Me.MouseDown, AddressOf ctrlImgEdit_MouseDown
         AddHandler Me.MouseMove, AddressOf ctrlImgEdit_MouseMove
+        AddHandler Me.MouseUp, AddressOf ctrlImgEdit_MouseUp
         AddHandler Me.MouseDoubleClick, AddressOf ImgEdit_MouseDoubleClick
         AddHandler Me.KeyDown, AddressOf ImgEdit_KeyDown
         m_drawingObjects = New Annotations.GraphicObjectCollection
@@ -290,6 +291,82 @@ Partial Public Class ImgEdit
                 RaiseEvent MouseImagePosition(Me, New SelectionEventArgs(New Point(-1, -1)))
             End If
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Ends what the mouse-down began: an annotation moved, turned or boxed is kept with the
+    ''' page; a new annotation is added where it was dragged; a selection is kept, and cropped
+    ''' to when SetCropSelection is on.
+    ''' </summary>
+    Private Sub ctrlImgEdit_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        If IsEditAnnotationEnabled Then
+            If selectionDragging Then
+                ' The top-most annotation that the box holds whole is selected.
+                Dim corner1 As Point = gscTogoc(selectionRect.X, selectionRect.Y)
+                Dim corner2 As Point = gscTogoc(e.X, e.Y)
+                NormalizePoints(corner1, corner2)
+                Dim box As New Rectangle(corner1.X, corner1.Y, corner2.X - corner1.X, corner2.Y - corner1.Y)
+                For i As Integer = drawingObjects.Count - 1 To 0 Step -1
+                    If drawingObjects(i).HitTest(box) Then
+                        SelectedObject = drawingObjects(i)
+                        Exit For
+                    End If
+                Next
+            End If
+            DraggingAnnotations = False
+            rotating = False
+            selectionDragging = False
+            UpdateAnnotations(SelectedPage, drawingObjects)
+            Me.Invalidate()
+            Exit Sub
+        End If
+
+        If Not Dragging Then Exit Sub
+        Dragging = False
+        Me.Capture = False
+        ' Drawn again, the reversible frame is wiped.
+        Dim g As Graphics = Me.CreateGraphics
+        DrawSelectionFrame(g)
+        g.Dispose()
+        GetImageAndScreenPoints(New Point(e.X, e.Y), ends, endW)
+
+        If IsNewAnnotation Then
+            If Not NewAnnotationEnabled Then Exit Sub
+            NewAnnotationEnabled = False
+            Dim markerpos As Point = gscTogoc(e.X, e.Y)
+            ann_x_Final = markerpos.X
+            ann_y_Final = markerpos.Y
+            Dim corner1 As New Point(ann_x_Start, ann_y_Start)
+            Dim corner2 As Point = markerpos
+            NormalizePoints(corner1, corner2)
+            Selection_Rectangle = New Rectangle(corner1.X, corner1.Y, corner2.X - corner1.X, corner2.Y - corner1.Y)
+            Select Case AnnotationType
+                Case Annotation_Type.Note
+                    AddNote()
+                Case Annotation_Type.Stamp
+                    AddStamp()
+                Case Annotation_Type.Line
+                    AddLine(ann_x_Start, ann_y_Start, ann_x_Final, ann_y_Final)
+                Case Annotation_Type.Arrow
+                    AddArrow(ann_x_Start, ann_y_Start, ann_x_Final, ann_y_Final)
+                Case Annotation_Type.Highlight
+                    AddHighlight(Selection_Rectangle.X, Selection_Rectangle.Y, Selection_Rectangle.Width, Selection_Rectangle.Height)
+                Case Annotation_Type.Hide
+                    AddHide(Selection_Rectangle.X, Selection_Rectangle.Y, Selection_Rectangle.Width, Selection_Rectangle.Height)
+                Case Annotation_Type.Elipse
+                    AddElipse(Selection_Rectangle.X, Selection_Rectangle.Y, Selection_Rectangle.Width, Selection_Rectangle.Height)
+                Case Annotation_Type.Image
+                    AddImage()
+            End Select
+            Me.Invalidate()
+            Exit Sub
+        End If
+
+        NormalizePoints(start, ends)
+        Selection_Rectangle = New Rectangle(start.X, start.Y, ends.X - start.X + 1, ends.Y - start.Y + 1)
+        HasSelection = True
+        If IsCropping Then CropImage()
+        Me.Invalidate()
     End Sub
 
     Private Sub frame_Move(ByVal sender As Object, ByVal e As System.EventArgs) Handles frame.Move
@@ -3582,7 +3659,7 @@ Partial Public Class ImgEdit
         End If
 
         Dim graphic As GraphicObject
-        Dim obj As New HighlightGraphic(New Point(PosX, PosY), New Size(Width, Height), Me)
+        Dim obj As New HideGraphic(New Point(PosX, PosY), New Size(Width, Height), Me)
 
         obj.LineWidth = Line_Width
         obj.LineColor = Line_Color
@@ -3961,8 +4038,9 @@ Partial Public Class ImgEdit
 
     Private Sub MouseDown_AnnotationsEvent(ByVal e As System.Windows.Forms.MouseEventArgs)
         ' Mouse down test.   Start operations based on what is being done.
+        ' The right button ends the editing away from the annotations; on one it turns it.
         If ((e.Button = Windows.Forms.MouseButtons.Right) AndAlso _
-            Me.IsEditAnnotationEnabled) Then
+            Me.IsEditAnnotationEnabled AndAlso drawingObjects.FindObjectAtPoint(gscTogoc(e.X, e.Y)) Is Nothing) Then
             Me.IsEditAnnotationEnabled = False
             selectionDragging = False
             Me.Invalidate()
