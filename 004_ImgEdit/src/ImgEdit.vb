@@ -135,7 +135,7 @@ Partial Public Class ImgEdit
         Me.SetStyle(ControlStyles.DoubleBuffer, True)
         Me.AutoScroll = True
 
-        appPath = Application.StartupPath & "\"
+        appPath = Application.StartupPath & IO.Path.DirectorySeparatorChar
 
         'Update Zoom
         If Not DisplayedBitmap Is Nothing Then
