@@ -28,7 +28,6 @@ Public Class OcrTests
         edit.Dock = DockStyle.Fill
         window.Controls.Add(edit)
         window.Show()
-        Application.DoEvents()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
