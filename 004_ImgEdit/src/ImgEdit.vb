@@ -3071,7 +3071,8 @@ Partial Public Class ImgEdit
 
         If Not DisplayedBitmap Is Nothing Then
             Dim PrintImg As New Print
-            PrintImg.PrintImage(SelectedPage, WithAnnotations)
+            ' No page count: Print prints the displayed page alone.
+            PrintImg.PrintImage(0, WithAnnotations)
         End If
     End Sub
 

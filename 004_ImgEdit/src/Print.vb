@@ -86,11 +86,13 @@ Friend Class Print
         Try
 
             If NPages > 0 Then ' in case more than one frame exists
-                ' The frame must be selected before cloning so that the page at PageCount is used.
+                ' The frame must be selected before copying so that the page at PageCount is used.
                 OriginalBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, PageCount)
                 ' A Nothing entry means the page was not edited, so the original frame is printed.
                 If arrManagment.Item(PageCount) Is Nothing Then
-                    Img = CType(OriginalBitmap.Clone, System.Drawing.Image)
+                    ' Under Mono a clone holds every frame and shows the first: the page is copied.
+                    Img = New Bitmap(OriginalBitmap)
+                    CType(Img, Bitmap).SetResolution(OriginalBitmap.HorizontalResolution, OriginalBitmap.VerticalResolution)
                 Else
                     Img = CType(arrManagment.Item(PageCount).clone, System.Drawing.Image)
                 End If

@@ -1,0 +1,74 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Windows.Forms
+Imports Annotations
+Imports Manager
+Imports Xunit
+
+''' <summary>
+''' Printing to Debian's cups-pdf, the default queue "PDF", which writes each job as a PDF file
+''' under ~/PDF; .ci/run starts cupsd. The print dialog is confirmed as a user would, by its OK
+''' button.
+''' </summary>
+Public Class PrintTests
+    Implements IDisposable
+
+    Private ReadOnly output As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+    Private WithEvents confirm As New Timer With {.Interval = 300}
+    Private ReadOnly edit As New EditorUnderTest
+
+    Private Sub confirm_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles confirm.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+            If f.Modal AndAlso f.AcceptButton IsNot Nothing Then CType(f.AcceptButton, Button).PerformClick()
+        Next
+    End Sub
+
+    Public Sub New()
+        Directory.CreateDirectory(output)
+        Dim file As String = Path.Combine(TempFolder(), "pages.tif")
+        IO.File.Copy(Path.Combine("data", "pages.tif"), file)
+        edit.FileName = file
+        edit.Display()
+        confirm.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        confirm.Stop()
+        edit.Dispose()
+    End Sub
+
+    ''' <summary>The pages of the PDF file that the printer writes for the job that print starts.</summary>
+    Private Function PrintedPages(ByVal print As Action) As Integer
+        For Each old As String In Directory.GetFiles(output, "*.pdf")
+            IO.File.Delete(old)
+        Next
+        print()
+        Dim deadline As Date = Now.AddSeconds(60)
+        Do While Now < deadline
+            Dim files() As String = Directory.GetFiles(output, "*.pdf")
+            If files.Length = 1 Then
+                Threading.Thread.Sleep(1000)
+                Try
+                    Return PdfSharp.Pdf.IO.PdfReader.Open(files(0), PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).PageCount
+                Catch ex As Exception
+                    ' Still being written.
+                End Try
+            End If
+            Threading.Thread.Sleep(500)
+        Loop
+        Throw New TimeoutException("The printer wrote no PDF file under " & output)
+    End Function
+
+    <Fact>
+    Public Sub PrintsEveryPageOrTheSelectedOneWithOrWithoutAnnotations()
+        Dim note As New GraphicObjectCollection
+        note.Add(New HideGraphic(New Point(2, 2), New Size(20, 20), Me))
+        clsImgManager.arrAnnotations(0) = note
+        Assert.Equal(3, PrintedPages(Sub() edit.Print(False)))
+        Assert.Equal(3, PrintedPages(Sub() edit.Print(True)))
+        edit.Page = 2
+        Assert.Equal(1, PrintedPages(Sub() edit.PrintSelectedPage(False)))
+        Assert.Equal(1, PrintedPages(Sub() edit.PrintSelectedPage(True)))
+    End Sub
+
+End Class
