@@ -46,6 +46,15 @@ Public Class ImgEditTests
 
     Private ReadOnly folder As String = TempFolder()
     Private WithEvents edit As New EditorUnderTest
+    Private events As New List(Of String)
+
+    Private Sub edit_ImageModified(ByVal Page As Integer, ByVal IsNew As Boolean) Handles edit.ImageModified
+        events.Add("modified " & Page & " " & IsNew)
+    End Sub
+
+    Private Sub edit_SaveMultipageProgress(ByVal Pages As Integer, ByVal Value As Integer) Handles edit.SaveMultipageProgress
+        events.Add("saved " & Value & " of " & Pages)
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         edit.Dispose()
@@ -330,6 +339,7 @@ Public Class ImgEditTests
     Public Sub UndoAndRedoStepThroughTheStoredImages()
         Dim b As Bitmap = Filtered(Sub() edit.Filter_Invert(), Color.FromArgb(10, 100, 200))
         Assert.Equal(245, CInt(b.GetPixel(0, 0).R))
+        Assert.Equal(New String() {"modified 0 False"}, events.ToArray)
         edit.Undo()
         Assert.Equal(10, CInt(edit.GetDisplayedImage.GetPixel(0, 0).R))
         edit.Redo()
@@ -358,7 +368,9 @@ Public Class ImgEditTests
         edit.NextPage()
         edit.Filter_Invert()
         Dim all As String = Path.Combine(folder, "all.tif")
+        events.Clear()
         edit.SaveImageAs(all, ImgEdit.ImgEdit.OutputFormat.TIF, ImgEdit.ImgEdit.CompressionEnum.LZW)
+        Assert.Equal(New String() {"saved 0 of 2", "saved 1 of 2", "saved 2 of 2", "modified 0 True"}, events.ToArray)
         Assert.True(IO.File.Exists(all & ".an1"))
         Assert.Equal(3, edit.Number_Pages)
         Assert.Equal(all, edit.FileName)
