@@ -238,44 +238,6 @@ Public Class clsImgManager
         Dim frame As Integer = 0
         Dim page As System.Drawing.Image = Nothing
         Dim SwitchMemory As System.Drawing.Image = Nothing
-        Dim tiffEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.SaveFlag
-        Dim myCodecInfo As System.Drawing.Imaging.ImageCodecInfo = Nothing
-        Dim codecs() As System.Drawing.Imaging.ImageCodecInfo = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
-        Dim myEncoderParameters As System.Drawing.Imaging.EncoderParameters
-        Dim tiffSubtype As Integer
-        Dim info As System.Drawing.Imaging.ImageCodecInfo
-
-        ' If several encoders report the TIFF MIME type, the last one listed wins.
-        For Each info In codecs
-            If info.MimeType = MIME_TIFF Then
-                myCodecInfo = info
-            End If
-        Next
-
-        ' Two parameter slots: 0 holds the compression and 1 holds the save flag, which changes
-        ' per frame.
-        myEncoderParameters = New System.Drawing.Imaging.EncoderParameters(2)
-
-        If Compression = CompressionEnum.CCITT4 Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionCCITT4))
-
-        End If
-        If Compression = CompressionEnum.CCITT3 Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionCCITT3))
-
-        End If
-        If Compression = CompressionEnum.RLE Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionRle))
-        End If
-        If Compression = CompressionEnum.LZW Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionLZW))
-        End If
-
-        If Compression = CompressionEnum.None Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionNone))
-        End If
-
-        tiffSubtype = -1
 
         For frame = 0 To N_Pages - 1
 
@@ -302,7 +264,6 @@ Public Class clsImgManager
             If frame = 0 Then
 
                 ' set-up for a multiframe tiff.
-                myEncoderParameters.Param(1) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.MultiFrame))
                 SwitchMemory = page
                 ' The save of the first page writes the file. Each later page is appended to
                 ' it by TiffPages.Append: Mono's GDI+ has no SaveAdd.
@@ -311,7 +272,6 @@ Public Class clsImgManager
             Else
 
                 ' add to a multiframe tiff.
-                myEncoderParameters.Param(1) = New System.Drawing.Imaging.EncoderParameter(tiffEncoder, CLng(System.Drawing.Imaging.EncoderValue.FrameDimensionPage))
                 TiffPages.Append(Filename, page, Compression)
 
             End If
@@ -350,37 +310,6 @@ Public Class clsImgManager
     End Function
 
     Private Function SaveSinglePageTiffFile(ByVal Filename As String, ByVal TifImage As Bitmap, ByVal Compression As CompressionEnum, Optional ByVal s_Page As Integer = -1) As Boolean
-
-        Dim tiffEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.SaveFlag
-        Dim myCodecInfo As System.Drawing.Imaging.ImageCodecInfo = Nothing
-        Dim codecs() As System.Drawing.Imaging.ImageCodecInfo = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
-        Dim myEncoderParameters As System.Drawing.Imaging.EncoderParameters
-        Dim info As System.Drawing.Imaging.ImageCodecInfo
-        For Each info In codecs
-            If info.MimeType = MIME_TIFF Then
-                myCodecInfo = info
-            End If
-        Next
-
-
-        myEncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-
-        If Compression = CompressionEnum.CCITT4 Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionCCITT4))
-        End If
-        If Compression = CompressionEnum.CCITT3 Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionCCITT3))
-        End If
-        If Compression = CompressionEnum.RLE Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionRle))
-        End If
-        If Compression = CompressionEnum.LZW Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionLZW))
-        End If
-
-        If Compression = CompressionEnum.None Then
-            myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(System.Drawing.Imaging.EncoderValue.CompressionNone))
-        End If
 
         Dim img As System.Drawing.Image
 
