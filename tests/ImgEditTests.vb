@@ -146,6 +146,9 @@ Public Class ImgEditTests
         Dim file As String = Path.Combine(folder, "marked.png")
         Marked().Save(file, ImageFormat.Png)
         Shown(file)
+        ' A 24-bit image, drawn as the window draws it before it is turned.
+        edit.FitTo(ImgEdit.ImgEdit.ImageFit.BestFit, True)
+        edit.PaintOnce()
         edit.RotateRight()
         Assert.Equal(New Size(30, 40), edit.GetDisplayedImage.Size)
         AssertColour(Color.Blue, edit.GetDisplayedImage.GetPixel(26, 3))

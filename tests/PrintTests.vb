@@ -14,10 +14,9 @@ Public Class PrintTests
     Implements IDisposable
 
     Private ReadOnly output As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
-    Private WithEvents confirm As New Timer With {.Interval = 300}
     Private ReadOnly edit As New EditorUnderTest
 
-    Private Sub confirm_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles confirm.Tick
+    Private Sub confirm_Tick(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
             If f.Modal AndAlso f.AcceptButton IsNot Nothing Then CType(f.AcceptButton, Button).PerformClick()
         Next
@@ -29,11 +28,9 @@ Public Class PrintTests
         IO.File.Copy(Path.Combine("data", "pages.tif"), file)
         edit.FileName = file
         edit.Display()
-        confirm.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        confirm.Stop()
         edit.Dispose()
     End Sub
 
@@ -42,7 +39,21 @@ Public Class PrintTests
         For Each old As String In Directory.GetFiles(output, "*.pdf")
             IO.File.Delete(old)
         Next
-        print()
+        ' Printed on a thread of its own, so that a print that never ends fails the test; the
+        ' dialog's timer ticks on the thread that shows it.
+        Dim printing As New Threading.Thread(
+            Sub()
+                Using confirm As New Timer With {.Interval = 300}
+                    AddHandler confirm.Tick, AddressOf confirm_Tick
+                    confirm.Start()
+                    print()
+                End Using
+            End Sub)
+        printing.Start()
+        If Not printing.Join(60000) Then
+            printing.Abort()
+            Throw New TimeoutException("Printing did not end")
+        End If
         Dim deadline As Date = Now.AddSeconds(60)
         Do While Now < deadline
             Dim files() As String = Directory.GetFiles(output, "*.pdf")

@@ -164,7 +164,15 @@ Partial Public Class ImgEdit
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         End If
 
-        g.DrawImage(DisplayedBitmap, Px, Py, Pwidth, Pheight)
+        If Zoom = 1 Then
+            ' Under Mono an opaque bitmap drawn unscaled onto the double-buffered window may show
+            ' nothing: a 32-bit ARGB copy is drawn.
+            Using copy As New Bitmap(DisplayedBitmap)
+                g.DrawImage(copy, Px, Py, Pwidth, Pheight)
+            End Using
+        Else
+            g.DrawImage(DisplayedBitmap, Px, Py, Pwidth, Pheight)
+        End If
 
         ' Redraw the annotations
 
@@ -837,6 +845,8 @@ Partial Public Class ImgEdit
 
         'Proceed to the rotation case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
+        ' Under Mono a 24-bit bitmap that has been drawn cannot be turned in place: a copy is turned.
+        DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
 
         If IsMultipage = True Then
             'Multipage
@@ -909,6 +919,8 @@ Partial Public Class ImgEdit
 
         'Proceed to the rotation case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
+        ' Under Mono a 24-bit bitmap that has been drawn cannot be turned in place: a copy is turned.
+        DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
 
         If IsMultipage = True Then
             'Multipage
@@ -977,6 +989,8 @@ Partial Public Class ImgEdit
 
         'Proceed to the rotation in case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
+        ' Under Mono a 24-bit bitmap that has been drawn cannot be turned in place: a copy is turned.
+        DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
 
         If IsMultipage = True Then
             'Multipage
@@ -1045,6 +1059,8 @@ Partial Public Class ImgEdit
 
         'Proceed to the flip case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
+        ' Under Mono a 24-bit bitmap that has been drawn cannot be turned in place: a copy is turned.
+        DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
 
         If IsMultipage = True Then
             'Multipage
@@ -3160,7 +3176,7 @@ Partial Public Class ImgEdit
                 If arrManagment.Item(z) Is Nothing Then
                     bmp.SelectActiveFrame(Imaging.FrameDimension.Page, z)
                     exportbitmap = New Bitmap(bmp)
-                    exportbitmap.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+                    exportbitmap.SetResolution(If(bmp.HorizontalResolution > 0, bmp.HorizontalResolution, 96), If(bmp.VerticalResolution > 0, bmp.VerticalResolution, 96))
                 Else
                     exportbitmap = CType(arrManagment.Item(z).clone, Bitmap)
                 End If
@@ -3223,10 +3239,11 @@ Partial Public Class ImgEdit
 
                     'Build the Actual page
                     If arrManagment.Item(z) Is Nothing Then
-                        ' Under Mono a clone holds every frame and shows the first: the page is copied.
+                        ' Under Mono a clone holds every frame and shows the first: the page is copied, and a
+                        ' frame with no resolution takes Windows' 96 dpi.
                         bmp.SelectActiveFrame(Imaging.FrameDimension.Page, z)
                         exportbitmap = New Bitmap(bmp)
-                        exportbitmap.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+                        exportbitmap.SetResolution(If(bmp.HorizontalResolution > 0, bmp.HorizontalResolution, 96), If(bmp.VerticalResolution > 0, bmp.VerticalResolution, 96))
                     Else
                         exportbitmap = CType(arrManagment.Item(z).clone, Bitmap)
                     End If
