@@ -121,6 +121,14 @@ Public Class ImgEditTests
         AssertColour(Color.Lime, edit.GetDisplayedImage.GetPixel(5, 5))
         edit.Page = 0
         AssertColour(Color.Red, edit.GetDisplayedImage.GetPixel(5, 5))
+        ' A page that the file does not have leaves the shown page and Page as they were.
+        edit.Page = 7
+        Assert.Equal(0, edit.Page)
+        edit.NextPage()
+        edit.Page = -1
+        Assert.Equal(1, edit.Page)
+        edit.PreviousPage()
+        AssertColour(Color.Red, edit.GetDisplayedImage.GetPixel(5, 5))
     End Sub
 
     <Fact>
@@ -407,15 +415,23 @@ Public Class ImgEditTests
         IO.File.Copy(Path.Combine("data", "pages.tif"), file)
         IO.File.Copy(Path.Combine("data", "pages.tif"), other)
         Shown(file)
-        edit.AppendPage(other, 1, 2)
-        Assert.Equal(5, edit.GetPageCount(file))
-        Assert.Equal("RGBGB", PageColours(file))
+        edit.AppendPage(other, 2, 2)
+        Assert.Equal(4, edit.GetPageCount(file))
+        Assert.Equal(4, clsImgManager.arrAnnotations.Count)
+        Assert.Equal("RGBB", PageColours(file))
+        ' Page 1's annotation moves with it when one page is put before it.
+        Dim note As New GraphicObjectCollection
+        note.Add(New HideGraphic(New Point(1, 2), New Size(3, 4), Me))
+        clsImgManager.arrAnnotations(1) = note
         edit.InsertPage(other, 0, 0, 1)
-        Assert.Equal("RRGBGB", PageColours(file))
-        edit.DeletePage(2)
-        Assert.Equal("RRBGB", PageColours(file))
+        Assert.True(IO.File.Exists(file & ".an2"))
+        Assert.Equal("RRGBB", PageColours(file))
+        edit.InsertPage(other, 1, 2, 1)
+        Assert.Equal("RGBRGBB", PageColours(file))
+        edit.DeletePage(0)
+        Assert.Equal("GBRGBB", PageColours(file))
         edit.MovePage(2, 0)
-        Assert.Equal("BRRGB", PageColours(file))
+        Assert.Equal("RGBGBB", PageColours(file))
     End Sub
 
     <Fact>

@@ -138,11 +138,14 @@ Public Class MouseTests
         ImgEdit.ImgEdit.a_init = 2
         edit.Add_Annotation(Annotation_Type.Hide)
         edit.Drag(MouseButtons.Left, At(10, 10), At(30, 20))
-        Return edit.drawingObjects(0)
+        Return edit.drawingObjects(edit.drawingObjects.Count - 1)
     End Function
 
     <Fact>
     Public Sub AnnotationsAreSelectedMovedTurnedAndDeleted()
+        ImgEdit.ImgEdit.a_init = 2
+        edit.Add_Annotation(Annotation_Type.Hide)
+        edit.Drag(MouseButtons.Left, At(60, 50), At(80, 70))
         Dim hide As GraphicObject = AddHide()
         edit.Edit_Annotations()
         edit.DoubleClickAt(At(15, 15))
@@ -150,17 +153,25 @@ Public Class MouseTests
 
         edit.Drag(MouseButtons.Left, At(15, 15), At(45, 25))
         Assert.Equal(New Point(40, 20), hide.GetPosition)
-        Assert.Same(hide, CType(clsImgManager.arrAnnotations(0), GraphicObjectCollection)(0))
+        Assert.Same(hide, CType(clsImgManager.arrAnnotations(0), GraphicObjectCollection)(1))
 
         ' Turned about its corner (40, 20), from the right of it to below it: 90 degrees.
         edit.Drag(MouseButtons.Right, At(50, 20), At(40, 30))
         Assert.Equal(90.0F, hide.Rotation)
 
-        ' A box round it selects it; Delete removes it.
+        ' A box round both selects the top one; Delete removes it, and burning leaves its place,
+        ' x 30 to 40 of the black half, as it was.
         edit.Drag(MouseButtons.Left, At(60, 60), At(61, 61))
         edit.Drag(MouseButtons.Left, At(2, 2), At(95, 75))
         edit.Press(Keys.Delete)
-        Assert.Equal(0, edit.drawingObjects.Count)
+        Assert.Equal(1, edit.drawingObjects.Count)
+        edit.Burn_Annotations()
+        Dim burned As Bitmap = edit.GetDisplayedImage
+        For x As Integer = 32 To 49
+            For y As Integer = 0 To 79
+                Assert.Equal(Color.Black.ToArgb, burned.GetPixel(x, y).ToArgb)
+            Next
+        Next
     End Sub
 
     <Fact>

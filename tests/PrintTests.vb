@@ -70,6 +70,16 @@ Public Class PrintTests
         Throw New TimeoutException("The printer wrote no PDF file under " & output)
     End Function
 
+    ''' <summary>The colour at (x, y) of the first picture in the PDF file that the printer wrote.</summary>
+    Private Function PrintedColour(ByVal x As Integer, ByVal y As Integer) As Color
+        Dim file As String = Directory.GetFiles(output, "*.pdf")(0)
+        Dim doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(file, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+        Dim picture As PdfSharp.Pdf.PdfDictionary = doc.Internals.GetAllObjects.OfType(Of PdfSharp.Pdf.PdfDictionary).First(Function(d) d.Elements.GetName("/Subtype") = "/Image")
+        Dim rgb() As Byte = picture.Stream.UnfilteredValue
+        Dim i As Integer = (y * picture.Elements.GetInteger("/Width") + x) * 3
+        Return Color.FromArgb(rgb(i), rgb(i + 1), rgb(i + 2))
+    End Function
+
     <Fact>
     Public Sub PrintsEveryPageOrTheSelectedOneWithOrWithoutAnnotations()
         Dim note As New GraphicObjectCollection
@@ -79,7 +89,14 @@ Public Class PrintTests
         Assert.Equal(3, PrintedPages(Sub() edit.Print(True)))
         edit.Page = 2
         Assert.Equal(1, PrintedPages(Sub() edit.PrintSelectedPage(False)))
+        ' The blue page 2 is printed with its own annotation, whose edge stands at x = 30, and
+        ' without page 0's, whose edge stands at x = 2.
+        Dim own As New GraphicObjectCollection
+        own.Add(New HideGraphic(New Point(30, 2), New Size(20, 20), Me))
+        clsImgManager.arrAnnotations(2) = own
         Assert.Equal(1, PrintedPages(Sub() edit.PrintSelectedPage(True)))
+        Assert.Equal(Color.Black.ToArgb, PrintedColour(30, 12).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PrintedColour(2, 12).ToArgb)
     End Sub
 
 End Class

@@ -425,6 +425,8 @@ Partial Public Class ImgEdit
             Return SelectedPage ' the current page
         End Get
         Set(ByVal Value As Integer)
+            ' A page that the image does not have is refused: the shown page stays.
+            If Value < 0 Or Value > N_Pages - 1 Then Exit Property
             SelectedPage = Value ' the current page
             DisplaySelectedPage(Value) ' Display page
         End Set
@@ -1446,7 +1448,7 @@ Partial Public Class ImgEdit
 
                     Dim pages_added As Integer = 0
                     If StartPage = EndPage Then
-                        pages_added = 1
+                        pages_added = 0
                     Else
                         pages_added = EndPage - StartPage
                     End If
@@ -1524,7 +1526,7 @@ Partial Public Class ImgEdit
                     'Now Let's do Insert Page 
                     For i = StartPage To EndPage
                         Actual_Page = FreeImage.LockPage(Compar_Container, i)
-                        FreeImage.InsertPage(Compar_Selection, Begin_At, Actual_Page)
+                        FreeImage.InsertPage(Compar_Selection, Begin_At + i - StartPage, Actual_Page)
                         FreeImage.UnlockPage(Compar_Container, Actual_Page, False)
                     Next
                     FreeImage.CloseMultiBitmap(Compar_Container, 0)
@@ -1537,7 +1539,7 @@ Partial Public Class ImgEdit
 
                     Dim pages_added As Integer = 0
                     If StartPage = EndPage Then
-                        pages_added = 1
+                        pages_added = 0
                     Else
                         pages_added = EndPage - StartPage
                     End If
@@ -3087,8 +3089,8 @@ Partial Public Class ImgEdit
 
         If Not DisplayedBitmap Is Nothing Then
             Dim PrintImg As New Print
-            ' No page count: Print prints the displayed page alone.
-            PrintImg.PrintImage(0, WithAnnotations)
+            ' No page count: Print prints the displayed page alone, with that page's annotations.
+            PrintImg.PrintImage(0, WithAnnotations, SelectedPage)
         End If
     End Sub
 
@@ -4400,9 +4402,7 @@ Partial Public Class ImgEdit
                 SelectedObject = Nothing
                 objj.Container = Nothing
                 Me.Invalidate()
-                If IsMultipage Then
-                    Me.UpdateAnnotations(SelectedPage, drawingObjects)
-                End If
+                Me.UpdateAnnotations(SelectedPage, drawingObjects)
 
             End If
         End If

@@ -29,10 +29,12 @@ Friend Class Print
     ''' <summary> Prints Selected image </summary>
     ''' <param name="N_Pages">Is all Pages of the Img document.</param>
     ''' <param name="With_Ann">Ann_True : include Annotationsin printing, Ann_False : dont include Annotations in printing.</param>
+    ''' <param name="Page">The page whose annotations a single page is printed with.</param>
     ''' <remarks></remarks>
-    Friend Sub PrintImage(ByVal N_Pages As Integer, ByVal With_Ann As Boolean)
+    Friend Sub PrintImage(ByVal N_Pages As Integer, ByVal With_Ann As Boolean, Optional ByVal Page As Integer = 0)
         Try
             NPages = N_Pages
+            PageCount = Page
             w_Ann = With_Ann
             ShowPrintDialog()
         Catch ex As Exception
@@ -108,7 +110,7 @@ Friend Class Print
                 End If
 
             Else ' in case only one page
-                ' Single page path: PageCount still indexes the annotation list, so it is 0 here.
+                ' Single page path: PageCount indexes the annotation list, the page handed to PrintImage.
                 Img = CType(DisplayedBitmap.Clone, System.Drawing.Image)
                 If w_Ann Then
                     If arrAnnotations.Item(PageCount) IsNot Nothing Then
