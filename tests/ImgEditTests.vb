@@ -291,7 +291,7 @@ Public Class ImgEditTests
             Assert.Equal(0, CInt(b.GetPixel(14, 20).R))
             Assert.Equal(255, CInt(b.GetPixel(15, 20).R))
         Next
-        Assert.Equal(0, CInt(Edge(Sub() edit.Filter_Median(3)).GetPixel(5, 5).R))
+        Assert.Equal(0, CInt(Edge(Sub() edit.Filter_Median(4)).GetPixel(5, 5).R))
 
         ' Edge finders: black where the picture is even, light on the edge.
         For Each find As Action In New Action() {Sub() edit.Filter_EdgeKirsh(50), Sub() edit.Filter_EdgePrewitt(50), Sub() edit.Filter_EdgeSobell(50),
@@ -340,9 +340,11 @@ Public Class ImgEditTests
             Next
             Assert.True(changed > 50, f.Key & " changed " & changed)
         Next
-        ' Pixelate makes blocks of 15 with a black grid between them.
+        ' Pixelate makes blocks of 15 with a black grid between them; the block from (15, 15)
+        ' keeps the red of its first pixel.
         Dim blocks As Bitmap = edit.GetDisplayedImage
         Assert.Equal(Color.Black.ToArgb, blocks.GetPixel(15, 7).ToArgb)
+        Assert.Equal(Color.Red.ToArgb, blocks.GetPixel(16, 16).ToArgb)
         Assert.Equal(blocks.GetPixel(16, 16).ToArgb, blocks.GetPixel(29, 29).ToArgb)
     End Sub
 

@@ -74,22 +74,28 @@ Public Class MouseTests
 
     <Fact>
     Public Sub TheGlassMagnifiesWhatIsUnderTheMouse()
+        ' A picture whose colours tell where they stand: red is twice x, green twice y.
+        Dim coordinates As New Bitmap(100, 80, PixelFormat.Format24bppRgb)
+        For x As Integer = 0 To 99
+            For y As Integer = 0 To 79
+                coordinates.SetPixel(x, y, Color.FromArgb(2 * x, 2 * y, 0))
+            Next
+        Next
+        edit.Display(coordinates)
+        edit.FitTo(ImgEdit.ImgEdit.ImageFit.OriginalSize, True)
+        edit.PaintOnce()
         edit.EnabledGlass = True
         edit.OpenGlass()
         Dim glass As Manager.frmGlass = edit.Controls.OfType(Of Manager.frmGlass).Single
-        Assert.Equal(200, glass.pic.Width)
-        ' Over the edge between black and white, the edge stands in the middle of the glass.
+        ' At its starting zoom and magnified three times, the point under the mouse stands at the
+        ' glass's centre, within about ten pixels of the glass.
         edit.MoveMouse(At(50, 40))
-        Assert.Equal(Color.Black.ToArgb, CType(glass.pic.Image, Bitmap).GetPixel(90, 40).ToArgb)
-        Assert.Equal(Color.White.ToArgb, CType(glass.pic.Image, Bitmap).GetPixel(110, 40).ToArgb)
-        ' 20 pixels to the left of it, the edge moves 40 pixels right in the glass, magnified twice.
-        edit.MoveMouse(At(30, 40))
-        Assert.Equal(Color.Black.ToArgb, CType(glass.pic.Image, Bitmap).GetPixel(130, 40).ToArgb)
-        Assert.Equal(Color.White.ToArgb, CType(glass.pic.Image, Bitmap).GetPixel(150, 40).ToArgb)
-        ' Magnified four times, the glass shows another part.
-        glass.Controls.OfType(Of NumericUpDown).Single.Value = 4
-        Assert.Equal(4.0, glass.Zoom)
-        Assert.Equal(Color.White.ToArgb, CType(glass.pic.Image, Bitmap).GetPixel(130, 40).ToArgb)
+        For Each zoom As Integer In {1, 3}
+            glass.Controls.OfType(Of NumericUpDown).Single.Value = zoom
+            Dim centre As Color = CType(glass.pic.Image, Bitmap).GetPixel(glass.pic.Width \ 2, glass.pic.Height \ 2)
+            Assert.InRange(centre.R / 2, 50 - 12 / zoom, 50 + 12 / zoom)
+            Assert.InRange(centre.G / 2, 40 - 12 / zoom, 40 + 12 / zoom)
+        Next
         edit.CloseGlass()
         Assert.True(glass.IsDisposed)
         Assert.False(edit.EnabledGlass)

@@ -13,7 +13,7 @@ Public Class frmAbout
         lblProduct.Text = "BarDecoder"
         lblProduct.Font = New Font(Me.Font, FontStyle.Bold)
         lblProduct.SetBounds(12, 12, 300, 20)
-        lblVersion.Text = "Version " & Application.ProductVersion
+        lblVersion.Text = "Version " & My.Application.Info.Version.ToString
         lblVersion.SetBounds(12, 36, 300, 20)
         lblDescription.Text = "Opens an image, views it and reads its barcodes."
         lblDescription.SetBounds(12, 60, 300, 20)

@@ -322,13 +322,14 @@ Namespace Filters
         ''' <summary>Blocks of size pixels take the colour of their first pixel; grid leaves a black line between them.</summary>
         Friend Function Pixelate(ByVal b As Bitmap, ByVal size As Integer, ByVal grid As Boolean) As Boolean
             Dim p As New Canvas(b)
+            Dim source As New Canvas(b)
             For y As Integer = 0 To p.Height - 1
                 For x As Integer = 0 To p.Width - 1
                     For c As Integer = 0 To 2
                         If grid AndAlso (x Mod size = 0 OrElse y Mod size = 0) Then
                             p.Data(p.At(x, y, c)) = 0
                         Else
-                            p.Data(p.At(x, y, c)) = p.Data(p.At(x - x Mod size, y - y Mod size, c))
+                            p.Data(p.At(x, y, c)) = source.Data(source.At(x - x Mod size, y - y Mod size, c))
                         End If
                     Next
                 Next
@@ -355,7 +356,7 @@ Namespace Filters
             Dim src As New Canvas(result)
             Dim dst As New Canvas(result)
             Dim half As Integer = Size \ 2
-            Dim values(Size * Size - 1) As Byte
+            Dim values((2 * half + 1) * (2 * half + 1) - 1) As Byte
             For y As Integer = 0 To src.Height - 1
                 For x As Integer = 0 To src.Width - 1
                     For c As Integer = 0 To 2

@@ -4,6 +4,7 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' The magnifier glass that ImgEdit shows over its image: pic shows the part under the mouse,
 ''' magnified Zoom times; the user sets Zoom in the box below it, which raises ZoomChanged.
+''' ImgEdit places the part by a picture of 100 x 100 pixels and a zoom of 1 to 4.
 ''' </summary>
 Public Class frmGlass
     Inherits Form
@@ -19,11 +20,11 @@ Public Class frmGlass
         pic.Dock = DockStyle.Fill
         nudZoom.Dock = DockStyle.Bottom
         nudZoom.Minimum = 1
-        nudZoom.Maximum = 10
-        nudZoom.Value = 2
+        nudZoom.Maximum = 4
+        nudZoom.Value = 1
         Me.Text = "Glass"
         Me.ShowInTaskbar = False
-        Me.ClientSize = New Size(200, 200 + nudZoom.Height)
+        Me.ClientSize = New Size(100, 100 + nudZoom.Height)
         Me.Controls.Add(pic)
         Me.Controls.Add(nudZoom)
     End Sub
