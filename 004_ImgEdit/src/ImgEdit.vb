@@ -3177,8 +3177,7 @@ Partial Public Class ImgEdit
                 Dim pdf_Doc As New PdfSharp.Pdf.PdfDocument
                 If arrManagment.Item(z) Is Nothing Then
                     bmp.SelectActiveFrame(Imaging.FrameDimension.Page, z)
-                    exportbitmap = New Bitmap(bmp)
-                    exportbitmap.SetResolution(If(bmp.HorizontalResolution > 0, bmp.HorizontalResolution, 96), If(bmp.VerticalResolution > 0, bmp.VerticalResolution, 96))
+                    exportbitmap = Managing.GetSpecificPage(bmp, z)
                 Else
                     exportbitmap = CType(arrManagment.Item(z).clone, Bitmap)
                 End If
@@ -3242,10 +3241,9 @@ Partial Public Class ImgEdit
                     'Build the Actual page
                     If arrManagment.Item(z) Is Nothing Then
                         ' Under Mono a clone holds every frame and shows the first: the page is copied, and a
-                        ' frame with no resolution takes Windows' 96 dpi.
+                        ' frame with no resolution takes Windows' 96 dpi, as GetSpecificPage does.
                         bmp.SelectActiveFrame(Imaging.FrameDimension.Page, z)
-                        exportbitmap = New Bitmap(bmp)
-                        exportbitmap.SetResolution(If(bmp.HorizontalResolution > 0, bmp.HorizontalResolution, 96), If(bmp.VerticalResolution > 0, bmp.VerticalResolution, 96))
+                        exportbitmap = Managing.GetSpecificPage(bmp, z)
                     Else
                         exportbitmap = CType(arrManagment.Item(z).clone, Bitmap)
                     End If

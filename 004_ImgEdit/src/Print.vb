@@ -93,9 +93,8 @@ Friend Class Print
                 ' A Nothing entry means the page was not edited, so the original frame is printed.
                 If arrManagment.Item(PageCount) Is Nothing Then
                     ' Under Mono a clone holds every frame and shows the first: the page is copied, and a
-                    ' frame with no resolution takes Windows' 96 dpi.
-                    Img = New Bitmap(OriginalBitmap)
-                    CType(Img, Bitmap).SetResolution(If(OriginalBitmap.HorizontalResolution > 0, OriginalBitmap.HorizontalResolution, 96), If(OriginalBitmap.VerticalResolution > 0, OriginalBitmap.VerticalResolution, 96))
+                    ' frame with no resolution takes Windows' 96 dpi, as GetSpecificPage does.
+                    Img = New Manager.clsImgManager(Me).GetSpecificPage(OriginalBitmap, PageCount)
                 Else
                     Img = CType(arrManagment.Item(PageCount).clone, System.Drawing.Image)
                 End If
