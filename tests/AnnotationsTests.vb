@@ -53,6 +53,17 @@ Public Class AnnotationsTests
             Assert.True(Painted(b, New Rectangle(15, 15, 70, 50)) > 0, o.GetType.Name & " drew nothing")
             Assert.Equal(0, Painted(b, New Rectangle(120, 120, 80, 80)))
         Next
+        ' A text or a stamp given its own size draws in it.
+        Dim font As New Font(FontFamily.GenericSansSerif, 14)
+        For Each o As GraphicObject In New GraphicObject() {New TextGraphic(New Point(20, 20), "Note", font, Color.Black, Me), New StampGraphic(New Point(20, 20), "Stamp", font, Color.Red, Me)}
+            o.AutoSize = False
+            o.SetSize(New Size(60, 40))
+            Dim b As Bitmap = Blank()
+            Using g As Graphics = Graphics.FromImage(b)
+                o.Draw(g)
+            End Using
+            Assert.True(Painted(b, New Rectangle(15, 15, 70, 50)) > 0, o.GetType.Name & " drew nothing")
+        Next
     End Sub
 
     <Fact>
@@ -76,6 +87,29 @@ Public Class AnnotationsTests
         ' Turned about (20, 20): the box now covers x 20-40 left of the corner, y 20 to 80.
         Assert.NotEqual(Color.White.ToArgb, b.GetPixel(5, 70).ToArgb)
         Assert.Equal(Color.White.ToArgb, b.GetPixel(60, 30).ToArgb)
+    End Sub
+
+    <Fact>
+    Public Sub TurnedMarksAndTheSelectionStandWhereTheViewPutsThem()
+        ' The view moves the page by (100, 100) and doubles it: an object turned by 90 degrees
+        ' about its corner (20, 20) covers x 60 to 140 and y 140 to 260, and nothing right of it.
+        Dim picture As String = Path.Combine(TempFolder(), "linked.png")
+        Solid(Color.Green).Save(picture)
+        For Each o As GraphicObject In EachKind(picture)
+            o.Rotation = 90
+            Dim c As New GraphicObjectCollection
+            c.Add(o)
+            For Each selection As Boolean In {False, True}
+                Dim b As New Bitmap(400, 400)
+                Using g As Graphics = Graphics.FromImage(b)
+                    g.Clear(Color.White)
+                    g.TranslateTransform(100, 100)
+                    If selection Then c.DrawSelectedObject(g, o, 2.0F) Else c.DrawObjects(g, 2.0F)
+                End Using
+                Assert.True(Painted(b, New Rectangle(54, 136, 92, 130)) > 0, o.GetType.Name & " is not where it stands")
+                Assert.Equal(0, Painted(b, New Rectangle(150, 0, 250, 400)))
+            Next
+        Next
     End Sub
 
     <Fact>
@@ -133,6 +167,8 @@ Public Class AnnotationsTests
         Assert.Equal("Error recognizing assembly. Unrecognized assembly.", ex.Message)
         Assert.Throws(Of Exception)(Function() New ZoneGraphic(New Xunit.FactAttribute))
         Assert.Throws(Of Exception)(Function() New EmbeddedImageGraphic(Nothing))
+        ' An object from the framework is no object of the suite.
+        Assert.Throws(Of Exception)(Function() New LinkedImageGraphic(New Point(0, 0), "x.png", New Bitmap(1, 1)))
     End Sub
 
 End Class

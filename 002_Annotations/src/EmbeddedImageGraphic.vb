@@ -11,15 +11,15 @@ Public Class EmbeddedImageGraphic
     Protected m_Image As Image
 
     ''' <summary>
-    ''' The assembly of f must pass VerifyAssembly; any failure, including f being Nothing, is
-    ''' rethrown as a plain Exception.
+    ''' The assembly of f and that of the code that calls must pass VerifyAssembly; any failure,
+    ''' including f being Nothing, is rethrown as a plain Exception.
     ''' </summary>
     Public Sub New(ByVal f As Object)
         MyBase.New()
         Try
             Dim a As System.Reflection.Assembly
             a = System.Reflection.Assembly.GetAssembly(f.GetType)
-            If Not VerifyAssembly(a) Then
+            If Not VerifyAssembly(a) OrElse Not VerifyAssembly(CallingAssembly()) Then
                 Throw New Exception("Unrecognized assembly.")
             End If
         Catch ex As Exception
@@ -52,8 +52,8 @@ Public Class EmbeddedImageGraphic
     End Sub
 
     ''' <summary>
-    ''' Same check as in LinkedImageGraphic: the 31-character token slices must match, or the
-    ''' fixed token is accepted. A name without a token returns False.
+    ''' Same check as in LinkedImageGraphic: the 31-character token slices of a and of this
+    ''' assembly must match. A name without a token returns False.
     ''' </summary>
     Private Function VerifyAssembly(ByVal a As System.Reflection.Assembly) As Boolean
         Dim callerKey As String
@@ -64,11 +64,7 @@ Public Class EmbeddedImageGraphic
             Dim ii As Integer = key.LastIndexOf("PublicKeyToken")
             callerKey = System.Reflection.Assembly.GetCallingAssembly.FullName.Substring(i, 31)
             key = key.Substring(ii, 31)
-            If key = "PublicKeyToken=b03f5f7f11d50a3a" Then
-                Return True
-            Else
-                Return callerKey.Equals(key)
-            End If
+            Return callerKey.Equals(key)
         Catch
 
         End Try
@@ -108,7 +104,7 @@ Public Class EmbeddedImageGraphic
         If Me.m_Rotation <> 0.0 Then
             ' Graphics.Transform returns a copy, so g changes only when it is assigned back.
             Dim m As Matrix = returnTransform
-            m.RotateAt(Me.m_Rotation, New PointF(CType(Me.X, Single), CType(Me.Y, Single)), MatrixOrder.Append)
+            m.RotateAt(Me.m_Rotation, New PointF(CType(Me.X, Single), CType(Me.Y, Single)), MatrixOrder.Prepend)
             g.Transform = (m)
         End If
 
@@ -131,6 +127,7 @@ Public Class EmbeddedImageGraphic
         End If
         ' Restores g's state so the rotation does not carry over to the next object.
         g.EndContainer(objState)
+        returnTransform.Dispose()
     End Sub
 
 End Class

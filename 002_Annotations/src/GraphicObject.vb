@@ -15,6 +15,14 @@ Partial Public MustInherit Class GraphicObject
 
     Public MustOverride Sub Draw(ByVal g As Graphics)
 
+    ''' <summary>
+    ''' The assembly of the code that asks for an object: the first frame of the stack outside
+    ''' this assembly. The constructors check it as they check the object handed in.
+    ''' </summary>
+    Protected Shared Function CallingAssembly() As System.Reflection.Assembly
+        Return New StackTrace().GetFrames().Select(Function(s) s.GetMethod.DeclaringType.Assembly).First(Function(a) a IsNot GetType(GraphicObject).Assembly)
+    End Function
+
     Property Container() As GraphicObjectCollection
         Get
             Container = m_Container
@@ -42,7 +50,9 @@ Partial Public MustInherit Class GraphicObject
 
         ' Let the Transform method of the path apply the rotation.
         transformedPath.Transform(matrix)
-        Return (transformedPath.IsVisible(pt))
+        HitTest = transformedPath.IsVisible(pt)
+        transformedPath.Dispose()
+        matrix.Dispose()
     End Function
 
     ''' <summary>
@@ -65,6 +75,8 @@ Partial Public MustInherit Class GraphicObject
         transformedPath.Transform(matrix)
         ' Get the bounds of the path to determine if it contains the rectangle
         bounds = Rectangle.Round(transformedPath.GetBounds)
+        transformedPath.Dispose()
+        matrix.Dispose()
         Return (rect.Contains(bounds))
     End Function
 

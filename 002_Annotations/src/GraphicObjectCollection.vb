@@ -30,9 +30,9 @@ Public Class GraphicObjectCollection
         ' The outer container keeps the scale from staying on the caller's Graphics after
         ' return.
         gsContainer = g.BeginContainer
-        ' Append applies the scale after any transform the caller already set. DrawObjects
-        ' prepends instead.
-        g.ScaleTransform(Scale, Scale, MatrixOrder.Append)
+        ' Prepend scales the object coordinates before any transform the caller already set, as
+        ' DrawObjects does, so the outline lands on the drawn object.
+        g.ScaleTransform(Scale, Scale, MatrixOrder.Prepend)
         gsContainer2 = g.BeginContainer
         g.PageUnit = GraphicsUnit.Pixel
         If (Not selectedObject Is Nothing) Then
@@ -43,10 +43,12 @@ Public Class GraphicObjectCollection
             ' so the outline covers the drawn object.
             If selectedObject.Rotation <> 0.0 Then
                 Dim m As Matrix = g.Transform
-                m.RotateAt(selectedObject.Rotation, New PointF(CType(selectedObject.X, Single), CType(selectedObject.Y, Single)), Drawing2D.MatrixOrder.Append)
+                m.RotateAt(selectedObject.Rotation, New PointF(CType(selectedObject.X, Single), CType(selectedObject.Y, Single)), Drawing2D.MatrixOrder.Prepend)
                 g.Transform = m
+                m.Dispose()
             End If
             g.DrawRectangle(selectedPen, selectedObject.X, selectedObject.Y, selectedObject.Width, selectedObject.Height)
+            selectedPen.Dispose()
         End If
         ' Containers must close innermost first, or the outer state is not restored.
         g.EndContainer(gsContainer2)

@@ -19,15 +19,16 @@ Public Class LinkedImageGraphic
     Protected m_Image As Image
 
     ''' <summary>
-    ''' The assembly of f must pass VerifyAssembly. Every failure, including f being Nothing,
-    ''' surfaces as a plain Exception with the inner message appended.
+    ''' The assembly of f and that of the code that calls must pass VerifyAssembly. Every
+    ''' failure, including f being Nothing, surfaces as a plain Exception with the inner message
+    ''' appended.
     ''' </summary>
     Public Sub New(ByVal f As Object)
         MyBase.New()
         Try
             Dim a As System.Reflection.Assembly
             a = System.Reflection.Assembly.GetAssembly(f.GetType)
-            If Not VerifyAssembly(a) Then
+            If Not VerifyAssembly(a) OrElse Not VerifyAssembly(CallingAssembly()) Then
                 Throw New Exception("Unrecognized assembly.")
             End If
         Catch ex As Exception
@@ -60,9 +61,10 @@ Public Class LinkedImageGraphic
     End Sub
 
     ''' <summary>
-    ''' Compares a 31-character slice starting at "PublicKeyToken" in both names: 15 characters
-    ''' for "PublicKeyToken=" plus 16 hex digits. An unsigned name ends "PublicKeyToken=null",
-    ''' too short, so Substring throws and False is returned.
+    ''' Compares a 31-character slice starting at "PublicKeyToken" in a's name and in the name of
+    ''' this assembly, which GetCallingAssembly gives here: 15 characters for "PublicKeyToken="
+    ''' plus 16 hex digits. An unsigned name ends "PublicKeyToken=null", too short, so Substring
+    ''' throws and False is returned.
     ''' </summary>
     Private Function VerifyAssembly(ByVal a As System.Reflection.Assembly) As Boolean
         Dim callerKey As String
@@ -73,12 +75,7 @@ Public Class LinkedImageGraphic
             Dim ii As Integer = key.LastIndexOf("PublicKeyToken")
             callerKey = System.Reflection.Assembly.GetCallingAssembly.FullName.Substring(i, 31)
             key = key.Substring(ii, 31)
-            ' A match on this fixed token passes without comparing against the caller's token.
-            If key = "PublicKeyToken=b03f5f7f11d50a3a" Then
-                Return True
-            Else
-                Return callerKey.Equals(key)
-            End If
+            Return callerKey.Equals(key)
         Catch
 
         End Try
@@ -115,6 +112,7 @@ Public Class LinkedImageGraphic
                 ' serialization and rebuild the embedded image from the path
                 ' and size information
                 m_ImagePath = Value
+                If m_Image IsNot Nothing Then m_Image.Dispose()
                 m_Image = Nothing
             End If
         End Set
@@ -137,7 +135,7 @@ Public Class LinkedImageGraphic
         ' defaults to the identity matrix.
         If Me.m_Rotation <> 0.0 Then
             Dim m As Matrix = returnTransform
-            m.RotateAt(Me.m_Rotation, New PointF(CType(Me.X, Single), CType(Me.Y, Single)), MatrixOrder.Append)
+            m.RotateAt(Me.m_Rotation, New PointF(CType(Me.X, Single), CType(Me.Y, Single)), MatrixOrder.Prepend)
             g.Transform = m
         End If
         img = GetImage()
@@ -158,6 +156,7 @@ Public Class LinkedImageGraphic
         End If
         ' Closing the container restores g's transform for the next object.
         g.EndContainer(objState)
+        returnTransform.Dispose()
     End Sub
 
 End Class

@@ -15,7 +15,7 @@ Imports System.Drawing
 	Public Sub New(ByVal f As Object)
 			Try
 				Dim a As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType())
-				If Not IsAssemblyAllowed(a) Then
+				If Not IsAssemblyAllowed(a) OrElse Not IsAssemblyAllowed(CallingAssembly()) Then
 					' This is thrown inside the Try, so the Catch below wraps it and callers see
 					' "Error recognizing assembly. Unrecognized assembly."
 					Throw New Exception("Unrecognized assembly.")
@@ -92,13 +92,7 @@ Imports System.Drawing
 
 			'IsAssemblyAllowed isn't the best way to verify the license here, but just 
 			'pun the one you prefer. This is just an example
-			If assemblyTocheck = "PublicKeyToken=b03f5f7f11d50a3a" Then
-				' An assembly carrying this token is accepted whatever the caller's token is.
-				Return True
-			End If
-
-			' Otherwise the two tokens must match exactly; String.Equals is ordinal and
-			' case-sensitive.
+			' The two tokens must match exactly; String.Equals is ordinal and case-sensitive.
 			Return callingAssemblyRef.Equals(assemblyTocheck)
 		Catch
 			Return False
@@ -119,7 +113,10 @@ Imports System.Drawing
       ' Applied even when Rotation is 0, which leaves the path unchanged.
       m.RotateAt(Rotation, New System.Drawing.PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
       gp.Transform(m)
-      Return gp.IsOutlineVisible(pt, p)
+      HitTest = gp.IsOutlineVisible(pt, p)
+      gp.Dispose()
+      m.Dispose()
+      p.Dispose()
     End Function
 
     ''' <summary>
@@ -163,14 +160,16 @@ Imports System.Drawing
     ' effect.
     Dim m As Drawing2D.Matrix = g.Transform
     If m_Rotation <> 0 Then
-      ' Angle is in degrees about the start point (X, Y); Append applies the rotation after the
-      ' world transform already on g.
-      m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+      ' Angle is in degrees about the start point (X, Y); Prepend turns the shape before the
+      ' world transform already on g, so the start point stays where g puts it.
+      m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Prepend)
       g.Transform = m
     End If
     Dim p As New Pen(LineColor, LineWidth)
     g.DrawLine(p, X, Y, X + Width, Y + Height)
     g.EndContainer(state)
+    p.Dispose()
+    m.Dispose()
   End Sub 'Draw
 
 End Class 'LineGraphic
@@ -191,7 +190,7 @@ End Class 'LineGraphic
 	Public Sub New(ByVal f As Object)
 			Try
 				Dim a As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType())
-				If Not IsAssemblyAllowed(a) Then
+				If Not IsAssemblyAllowed(a) OrElse Not IsAssemblyAllowed(CallingAssembly()) Then
 					Throw New Exception("Unrecognized assembly.")
 				End If
 			Catch ex As Exception
@@ -249,10 +248,6 @@ End Class 'LineGraphic
 
 			'IsAssemblyAllowed isn't the best way to verify the license here, but just 
 			'pun the one you prefer. This is just an example
-			If assemblyTocheck = "PublicKeyToken=b03f5f7f11d50a3a" Then
-				Return True
-			End If
-
 			Return callingAssemblyRef.Equals(assemblyTocheck)
 		Catch
 			Return False
@@ -269,7 +264,10 @@ End Class 'LineGraphic
       gp.AddLine(X, Y, X + Width, Y + Height)
       m.RotateAt(Rotation, New System.Drawing.PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
       gp.Transform(m)
-      Return gp.IsOutlineVisible(pt, p)
+      HitTest = gp.IsOutlineVisible(pt, p)
+      gp.Dispose()
+      m.Dispose()
+      p.Dispose()
     End Function
 
     ''' <summary>
@@ -304,7 +302,7 @@ End Class 'LineGraphic
         Dim state As Drawing2D.GraphicsContainer = g.BeginContainer
         Dim m As Drawing2D.Matrix = g.Transform
         If m_Rotation <> 0 Then
-            m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+            m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Prepend)
             g.Transform = m
         End If
         Dim p As New Pen(LineColor, LineWidth)
@@ -314,6 +312,8 @@ End Class 'LineGraphic
         p.EndCap = Drawing2D.LineCap.ArrowAnchor
         g.DrawLine(p, X, Y, X + Width, Y + Height)
         g.EndContainer(state)
+        p.Dispose()
+        m.Dispose()
     End Sub 'Draw
 
 End Class 'Arrow
@@ -334,7 +334,7 @@ End Class 'Arrow
 	Public Sub New(ByVal f As Object)
 		Try
 			Dim a As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType())
-			If Not IsAssemblyAllowed(a) Then
+			If Not IsAssemblyAllowed(a) OrElse Not IsAssemblyAllowed(CallingAssembly()) Then
 				Throw New Exception("Unrecognized assembly.")
 			End If
 		Catch ex As Exception
@@ -399,10 +399,6 @@ End Class 'Arrow
 
 			'IsAssemblyAllowed isn't the best way to verify the license here, but just 
 			'pun the one you prefer. This is just an example
-			If assemblyTocheck = "PublicKeyToken=b03f5f7f11d50a3a" Then
-				Return True
-			End If
-
 			Return callingAssemblyRef.Equals(assemblyTocheck)
 		Catch
 			Return False
@@ -415,7 +411,7 @@ End Class 'Arrow
     Dim m As Drawing2D.Matrix = g.Transform
     ' Rotates about the top-left corner (X, Y), not the centre.
     If m_Rotation <> 0 Then
-      m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+      m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Prepend)
       g.Transform = m
     End If
     Dim rect As New Rectangle(X, Y, Width, Height)
@@ -423,11 +419,15 @@ End Class 'Arrow
         ' FromArgb replaces FillColor's alpha with m_fillTransparency, which must be 0 to 255 or
         ' an ArgumentException is thrown; 0 gives an invisible fill, 255 an opaque one. The fill
         ' is drawn before the outline so the border stays on top.
-        g.FillRectangle(New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor)), rect)
+        Dim fillBrush As New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor))
+        g.FillRectangle(fillBrush, rect)
+        fillBrush.Dispose()
     End If
     Dim p As Pen = New Pen(LineColor, LineWidth)
     g.DrawRectangle(p, rect)
     g.EndContainer(state)
+    p.Dispose()
+    m.Dispose()
   End Sub
 
 End Class 'Highlight
@@ -445,7 +445,7 @@ End Class 'Highlight
 	Public Sub New(ByVal f As Object)
 			Try
 				Dim a As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType())
-				If Not IsAssemblyAllowed(a) Then
+				If Not IsAssemblyAllowed(a) OrElse Not IsAssemblyAllowed(CallingAssembly()) Then
 					Throw New Exception("Unrecognized assembly.")
 				End If
 			Catch ex As Exception
@@ -508,10 +508,6 @@ End Class 'Highlight
 
 			'IsAssemblyAllowed isn't the best way to verify the license here, but just 
 			'pun the one you prefer. This is just an example
-			If assemblyTocheck = "PublicKeyToken=b03f5f7f11d50a3a" Then
-				Return True
-			End If
-
 			Return callingAssemblyRef.Equals(assemblyTocheck)
 		Catch
 			Return False
@@ -523,18 +519,22 @@ End Class 'Highlight
 		Dim state As Drawing2D.GraphicsContainer = g.BeginContainer
 		Dim m As Drawing2D.Matrix = g.Transform
 		If m_Rotation <> 0 Then
-			m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+			m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Prepend)
 			g.Transform = m
 		End If
 		Dim rect As New Rectangle(X, Y, Width, Height)
 		If Fill Then
 			' Alpha comes from m_fillTransparency (0 to 255); the fill goes first so the outline
 			' stays visible on top.
-			g.FillRectangle(New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor)), rect)
+			Dim fillBrush As New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor))
+			g.FillRectangle(fillBrush, rect)
+			fillBrush.Dispose()
 		End If
 		Dim p As Pen = New Pen(LineColor, LineWidth)
 		g.DrawRectangle(p, rect)
 		g.EndContainer(state)
+		p.Dispose()
+		m.Dispose()
 	End Sub
 
 End Class 'HideGraphic
@@ -555,7 +555,7 @@ End Class 'HideGraphic
 	Public Sub New(ByVal f As Object)
 			Try
 				Dim a As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType())
-				If Not IsAssemblyAllowed(a) Then
+				If Not IsAssemblyAllowed(a) OrElse Not IsAssemblyAllowed(CallingAssembly()) Then
 					Throw New Exception("Unrecognized assembly.")
 				End If
 			Catch ex As Exception
@@ -618,10 +618,6 @@ End Class 'HideGraphic
 
 			'IsAssemblyAllowed isn't the best way to verify the license here, but just 
 			'pun the one you prefer. This is just an example
-			If assemblyTocheck = "PublicKeyToken=b03f5f7f11d50a3a" Then
-				Return True
-			End If
-
 			Return callingAssemblyRef.Equals(assemblyTocheck)
 		Catch
 			Return False
@@ -634,18 +630,22 @@ End Class 'HideGraphic
 		Dim m As Drawing2D.Matrix = g.Transform
 		If m_Rotation <> 0 Then
 			' Rotates about the top-left of the bounding rectangle (X, Y), not the ellipse centre.
-			m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+			m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Prepend)
 			g.Transform = m
 		End If
 		Dim rect As New Rectangle(X, Y, Width, Height)
 		If Fill Then
 			' Fill and outline use the same bounding rectangle, so they line up; alpha comes from
 			' m_fillTransparency (0 to 255).
-			g.FillEllipse(New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor)), rect)
+			Dim fillBrush As New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor))
+			g.FillEllipse(fillBrush, rect)
+			fillBrush.Dispose()
 		End If
 		Dim p As Pen = New Pen(LineColor, LineWidth)
 		g.DrawEllipse(p, rect)
 		g.EndContainer(state)
+		p.Dispose()
+		m.Dispose()
 	End Sub
 
 End Class 'EllipseGraphic
@@ -663,7 +663,7 @@ End Class 'EllipseGraphic
 	Public Sub New(ByVal f As Object)
 		Try
 			Dim a As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType())
-			If Not IsAssemblyAllowed(a) Then
+			If Not IsAssemblyAllowed(a) OrElse Not IsAssemblyAllowed(CallingAssembly()) Then
 				Throw New Exception("Unrecognized assembly.")
 			End If
 		Catch ex As Exception
@@ -726,10 +726,6 @@ End Class 'EllipseGraphic
 
 			'IsAssemblyAllowed isn't the best way to verify the license here, but just 
 			'pun the one you prefer. This is just an example
-			If assemblyTocheck = "PublicKeyToken=b03f5f7f11d50a3a" Then
-				Return True
-			End If
-
 			Return callingAssemblyRef.Equals(assemblyTocheck)
 		Catch
 			Return False
@@ -741,18 +737,22 @@ End Class 'EllipseGraphic
 		Dim state As Drawing2D.GraphicsContainer = g.BeginContainer
 		Dim m As Drawing2D.Matrix = g.Transform
 		If m_Rotation <> 0 Then
-			m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+			m.RotateAt(m_Rotation, New PointF(X, Y), System.Drawing.Drawing2D.MatrixOrder.Prepend)
 			g.Transform = m
 		End If
 		Dim rect As New Rectangle(X, Y, Width, Height)
 		If Fill Then
 			' Alpha comes from m_fillTransparency (0 to 255); the fill goes first so the outline
 			' stays visible on top.
-			g.FillRectangle(New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor)), rect)
+			Dim fillBrush As New SolidBrush(Color.FromArgb(m_fillTransparency, FillColor))
+			g.FillRectangle(fillBrush, rect)
+			fillBrush.Dispose()
 		End If
 		Dim p As Pen = New Pen(LineColor, LineWidth)
 		g.DrawRectangle(p, rect)
 		g.EndContainer(state)
+		p.Dispose()
+		m.Dispose()
 	End Sub
 
 End Class 'ZoneGraphic

@@ -35,13 +35,13 @@ Public Class TextGraphic
 
 #Region "Constructors"
     ''' <summary>
-    ''' Rejects the object unless the assembly of f's type passes verify. A null f fails at
-    ''' GetType and is reported the same way.
+    ''' Rejects the object unless the assembly of f's type and that of the calling code pass
+    ''' verify. A null f fails at GetType and is reported the same way.
     ''' </summary>
     Public Sub New(ByVal f As Object)
         Try
             Dim callerAssembly As Assembly = Assembly.GetAssembly(f.GetType())
-            If Not verify(callerAssembly) Then
+            If Not verify(callerAssembly) OrElse Not verify(CallingAssembly()) Then
                 Throw New Exception("Unrecognized assembly.")
             End If
         Catch ex As Exception
@@ -71,8 +71,8 @@ Public Class TextGraphic
     End Sub
 
     ''' <summary>
-    ''' Compares the public key token in the name of f's assembly with the token of the assembly
-    ''' that GetCallingAssembly reports.
+    ''' Compares the public key token in the name of the given assembly with the token of the
+    ''' assembly that GetCallingAssembly reports: this one, whose constructor calls verify.
     ''' </summary>
     Private Function verify(ByVal callerAssembly As Assembly) As Boolean
         Try
@@ -86,12 +86,6 @@ Public Class TextGraphic
             ' returns False. A missing token gives index -1 and fails the same way.
             callerToken = callingName.Substring(callingIndex, 31)
             ownToken = ownName.Substring(ownIndex, 31)
-            ' An f from an assembly with this token passes without the comparison.
-            If ownToken = "PublicKeyToken=b03f5f7f11d50a3a" Then
-                verify = True
-                Exit Function
-            End If
-
             verify = callerToken.Equals(ownToken)
         Catch
             verify = False
@@ -210,34 +204,36 @@ Public Class TextGraphic
         ' Unrotated graphics keep the caller's transform unchanged.
         If Not (Me.m_Rotation = 0.0!) Then
             'Rotate the shape about its position
-            saveMatrix.RotateAt(m_Rotation, New PointF(X, Y), MatrixOrder.Append)
+            saveMatrix.RotateAt(m_Rotation, New PointF(X, Y), MatrixOrder.Prepend)
             ' g.Transform hands back a copy, so the rotation only takes effect once the matrix
             ' is assigned back.
             g.Transform = saveMatrix
         End If
 
-        ' Nothing is drawn unless AutoSize is true.
+        ' With AutoSize the box takes the size of the text; without, it keeps the size given.
         If AutoSize Then 'If autosize then
             Dim TextSize As SizeF = g.MeasureString(m_Text, m_Font) 'compute the bounding box
             ' The size is reset to the measured text on every draw. CInt rounds half to even,
             ' so 52.5 becomes 52 and 53.5 becomes 54.
             Me.Width = CInt(TextSize.Width)
             Me.Height = CInt(TextSize.Height)
-            If m_fill Then
-                Dim rect As New Rectangle(X, Y, Width, Height)
-                Dim linePen As New Pen(m_lineColor, m_lineWidth)
-                Dim fillBrush As New SolidBrush(Color.FromArgb(m_fillTransparency, Me.m_fillColor))
-                ' The fill goes before the outline so the border stays visible, and both go
-                ' before the text so the text sits on top.
-                g.FillRectangle(fillBrush, rect)
-                g.DrawRectangle(linePen, rect)
-                fillBrush.Dispose()
-                linePen.Dispose()
-            End If
-            g.DrawString(m_Text, m_Font, New SolidBrush(m_Color), X, Y)
-
         End If
+        If m_fill Then
+            Dim rect As New Rectangle(X, Y, Width, Height)
+            Dim linePen As New Pen(m_lineColor, m_lineWidth)
+            Dim fillBrush As New SolidBrush(Color.FromArgb(m_fillTransparency, Me.m_fillColor))
+            ' The fill goes before the outline so the border stays visible, and both go
+            ' before the text so the text sits on top.
+            g.FillRectangle(fillBrush, rect)
+            g.DrawRectangle(linePen, rect)
+            fillBrush.Dispose()
+            linePen.Dispose()
+        End If
+        Dim textBrush As New SolidBrush(m_Color)
+        g.DrawString(m_Text, m_Font, textBrush, X, Y)
+        textBrush.Dispose()
         g.EndContainer(container)
+        saveMatrix.Dispose()
     End Sub
 #End Region
 
