@@ -184,6 +184,12 @@ Public Class ImgEditTests
         edit.AutoCropImage()
         Assert.InRange(edit.GetDisplayedImage.Width, 28, 31)
         Assert.InRange(edit.GetDisplayedImage.Height, 38, 41)
+        ' A page with nothing on it has nothing to crop to.
+        Dim blank As String = Path.Combine(folder, "blank.png")
+        Solid(Color.White, 100, 80).Save(blank, ImageFormat.Png)
+        Shown(blank)
+        edit.AutoCropImage()
+        Assert.Equal(New Size(100, 80), edit.GetDisplayedImage.Size)
 
         Shown(file)
         edit.ResizeImage(0.5F)
@@ -357,6 +363,39 @@ Public Class ImgEditTests
         Assert.Equal(10, CInt(edit.GetDisplayedImage.GetPixel(0, 0).R))
         edit.Redo()
         Assert.Equal(245, CInt(edit.GetDisplayedImage.GetPixel(0, 0).R))
+        ' After an undo, each later edit is undone to the one before it.
+        edit.Undo()
+        edit.Filter_Invert()
+        edit.Filter_Invert()
+        edit.Undo()
+        Assert.Equal(245, CInt(edit.GetDisplayedImage.GetPixel(0, 0).R))
+    End Sub
+
+    <Fact>
+    Public Sub TheHistoryKeepsItsBoundAndTellsWhatCanBeUndoneOrRedone()
+        Dim history As New ImgEdit.UndoRedo With {.MaxValues = 5}
+        For i As Integer = 1 To 5
+            history.Store(0, Solid(Color.Red, 2, 2))
+        Next
+        Assert.True(history.CanUndo)
+        Assert.False(history.CanRedo)
+        For i As Integer = 1 To 3
+            history.Undo()
+        Next
+        Assert.True(history.CanUndo)
+        Assert.True(history.CanRedo)
+        history.Undo()
+        Assert.False(history.CanUndo)
+        For i As Integer = 1 To 4
+            history.Redo()
+        Next
+        Assert.True(history.CanUndo)
+        Assert.False(history.CanRedo)
+        ' A full history stays at its bound when an undone step is stored again.
+        history.Undo()
+        history.Store(0, Solid(Color.Red, 2, 2))
+        history.Store(0, Solid(Color.Red, 2, 2))
+        Assert.Equal(5, ImgEdit.UndoRedo.arrImages.Count)
     End Sub
 
     <Fact>
@@ -418,6 +457,9 @@ Public Class ImgEditTests
         IO.File.Copy(Path.Combine("data", "pages.tif"), other)
         Shown(file)
         edit.AppendPage(other, 2, 2)
+        ' The history of the pages shown before is gone: there is nothing to undo or redo.
+        edit.Undo()
+        edit.Redo()
         Assert.Equal(4, edit.GetPageCount(file))
         Assert.Equal(4, clsImgManager.arrAnnotations.Count)
         Assert.Equal("RGBB", PageColours(file))
@@ -431,6 +473,8 @@ Public Class ImgEditTests
         edit.InsertPage(other, 1, 2, 1)
         Assert.Equal("RGBRGBB", PageColours(file))
         edit.DeletePage(0)
+        Assert.Equal(6, edit.Number_Pages)
+        edit.Page = 6
         Assert.Equal("GBRGBB", PageColours(file))
         edit.MovePage(2, 0)
         Assert.Equal("RGBGBB", PageColours(file))
@@ -441,9 +485,15 @@ Public Class ImgEditTests
         Dim file As String = Path.Combine(folder, "pages.tif")
         IO.File.Copy(Path.Combine("data", "pages.tif"), file)
         Shown(file)
+        edit.NextPage()
+        edit.Filter_Invert()
         Dim whole As String = Path.Combine(folder, "whole.pdf")
         edit.Export_To_PDF(whole, True, False)
         Assert.Equal(3, PdfSharp.Pdf.IO.PdfReader.Open(whole, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).PageCount)
+        ' The edited page is kept, not read again from the file.
+        edit.Page = 0
+        edit.Page = 1
+        AssertColour(Color.Magenta, edit.GetDisplayedImage.GetPixel(3, 3))
 
         Dim perPage As String = Path.Combine(folder, "pdf")
         Directory.CreateDirectory(perPage)
@@ -453,6 +503,9 @@ Public Class ImgEditTests
         For Each f As String In files
             Assert.Equal(1, PdfSharp.Pdf.IO.PdfReader.Open(f, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).PageCount)
         Next
+        edit.Page = 0
+        edit.Page = 1
+        AssertColour(Color.Magenta, edit.GetDisplayedImage.GetPixel(3, 3))
 
         Dim selected As String = Path.Combine(folder, "selected.pdf")
         edit.Export_To_PDF(selected, True, False, True)

@@ -188,12 +188,16 @@ Public Class MouseTests
         Assert.NotEqual(Color.Black.ToArgb, edit.GetDisplayedImage.GetPixel(20, 15).ToArgb)
 
         Dim hide As GraphicObject = AddHide()
+        ' A text and a picture come back too, with the font, colour and bitmap that they hold.
+        edit.drawingObjects.Add(New TextGraphic(New Point(5, 5), "Note", New Font(FontFamily.GenericSansSerif, 9), Color.Red, Me))
+        edit.drawingObjects.Add(New EmbeddedImageGraphic(New Point(5, 5), Solid(Color.Green), Me))
         Dim saved As String = Path.Combine(folder, "saved.png")
         edit.SaveImageAs(saved, ImgEdit.ImgEdit.OutputFormat.PNG, ImgEdit.ImgEdit.CompressionEnum.None)
         Assert.True(IO.File.Exists(saved & ".an0"))
         edit.FileName = saved
         edit.Display()
-        Assert.Equal(1, edit.drawingObjects.Count)
+        Assert.Equal(3, edit.drawingObjects.Count)
+        Assert.Equal(Color.Red, CType(edit.drawingObjects(1), TextGraphic).Color)
         Assert.Equal(New Point(10, 10), edit.drawingObjects(0).GetPosition)
 
         edit.RotateRight()

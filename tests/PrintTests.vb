@@ -97,6 +97,11 @@ Public Class PrintTests
         Assert.Equal(1, PrintedPages(Sub() edit.PrintSelectedPage(True)))
         Assert.Equal(Color.Black.ToArgb, PrintedColour(30, 12).ToArgb)
         Assert.Equal(Color.Blue.ToArgb, PrintedColour(2, 12).ToArgb)
+        ' A page that cannot be drawn, here for a note without a font, ends the job.
+        Dim broken As New GraphicObjectCollection
+        broken.Add(New TextGraphic(New Point(2, 2), "no font", Nothing, Color.Black, Me))
+        clsImgManager.arrAnnotations(1) = broken
+        Assert.Equal(2, PrintedPages(Sub() edit.Print(True)))
     End Sub
 
 End Class

@@ -699,15 +699,13 @@ Partial Public Class ImgEdit
                 If System.IO.File.Exists(ImageFileName & ".an" & a) Then
 
                     Dim bformatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-                    Dim stream As New System.IO.FileStream(ImageFileName & ".an" & a, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite)
+                    ' The file brings back annotation objects alone.
+                    bformatter.Binder = New AnnotationsBinder
+                    Using stream As New System.IO.FileStream(ImageFileName & ".an" & a, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
 
-                    m_drawingObjects = CType(bformatter.Deserialize(stream), Annotations.GraphicObjectCollection)
-                    stream.Flush()
-
-                    stream.Close()
-                    stream.Dispose()
-                    stream = Nothing
+                        m_drawingObjects = CType(bformatter.Deserialize(stream), Annotations.GraphicObjectCollection)
+                    End Using
                     bformatter = Nothing
 
                     SelectedObject = Nothing
@@ -1303,7 +1301,10 @@ Partial Public Class ImgEdit
 
         g.DrawImage(tmpBitmap, New Rectangle(0, 0, tmpImgWidth, tmpImgHeight), MouseX - 50 - Px + tempZoom, MouseY - 50 - Py + tempZoom, CInt(tmpImgWidth / frame.Zoom), CInt(tmpImgHeight / frame.Zoom), GraphicsUnit.Pixel)
 
+        g.Dispose()
+        Dim previous As Image = frame.pic.Image
         frame.pic.Image = bmp
+        If previous IsNot Nothing Then previous.Dispose()
 
     End Sub
 
@@ -1594,6 +1595,7 @@ Partial Public Class ImgEdit
                 'Update the Array
                 arrManagment.RemoveAt(Page)
                 arrAnnotations.RemoveAt(Page)
+                N_Pages -= 1
 
                 Managing.Save_Annotations(ImageFileName)
                 modManager.Clear_Table()
@@ -1932,6 +1934,11 @@ Partial Public Class ImgEdit
         'Crop Image
         width = endX - startX
         height = endY - startY
+        ' A page without a dark pixel has nothing to crop to.
+        If width <= 0 Or height <= 0 Then
+            bmp_Clr.Dispose()
+            Exit Sub
+        End If
 
         'Lets to Draw the New Cropped image
         Dim tmpBitmap As New Bitmap(width, height)
@@ -2143,7 +2150,7 @@ Partial Public Class ImgEdit
         CreateFilters()
         'Proceed to the Filter case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
-        If Value < -100 And Value > 100 Then Exit Sub
+        If Value < -100 Or Value > 100 Then Exit Sub
 
         Dim tmp_Bitmap As Bitmap = Transform_1bpp_24bpp(DisplayedBitmap)
         If Not Filters.Brightness(tmp_Bitmap, Value) Then Exit Sub
@@ -2180,7 +2187,7 @@ Partial Public Class ImgEdit
         CreateFilters()
         'Proceed to the Filter case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
-        If Value < -100 And Value > 100 Then Exit Sub
+        If Value < -100 Or Value > 100 Then Exit Sub
 
         Dim tmp_Bitmap As Bitmap = Transform_1bpp_24bpp(DisplayedBitmap)
         If Not Filters.Contrast(tmp_Bitmap, Value) Then Exit Sub
@@ -2218,9 +2225,9 @@ Partial Public Class ImgEdit
         CreateFilters()
         'Proceed to the Filter case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
-        If Red < 2 And Red > 5 Then Exit Sub
-        If Green < 2 And Green > 5 Then Exit Sub
-        If Blue < 2 And Blue > 5 Then Exit Sub
+        If Red < 2 Or Red > 5 Then Exit Sub
+        If Green < 2 Or Green > 5 Then Exit Sub
+        If Blue < 2 Or Blue > 5 Then Exit Sub
 
         Dim tmp_Bitmap As Bitmap = Transform_1bpp_24bpp(DisplayedBitmap)
         If Not Filters.Gamma(tmp_Bitmap, Red, Green, Blue) Then Exit Sub
@@ -2257,9 +2264,9 @@ Partial Public Class ImgEdit
         CreateFilters()
         'Proceed to the Filter case the image is valid
         If DisplayedBitmap Is Nothing Then Exit Sub
-        If Red < -255 And Red > 255 Then Exit Sub
-        If Green < -255 And Green > 255 Then Exit Sub
-        If Blue < -255 And Blue > 255 Then Exit Sub
+        If Red < -255 Or Red > 255 Then Exit Sub
+        If Green < -255 Or Green > 255 Then Exit Sub
+        If Blue < -255 Or Blue > 255 Then Exit Sub
 
         Dim tmp_Bitmap As Bitmap = Transform_1bpp_24bpp(DisplayedBitmap)
         If Not Filters.Color(tmp_Bitmap, Red, Green, Blue) Then Exit Sub
@@ -3205,7 +3212,8 @@ Partial Public Class ImgEdit
                 Dim gfx_pag As PdfSharp.Drawing.XGraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(pdf_pag)
                 gfx_pag.DrawImage(PdfSharp.Drawing.XImage.FromStream(PngStream(exportbitmap)), 0, 0)
 
-                arrManagment.Item(z) = Nothing
+                ' The edited page stays in the table: the image file does not hold it yet.
+                exportbitmap.Dispose()
                 RaiseEvent SaveMultipageProgress(totalpages - 1, z)
 
                 pdf_Doc.Save(Output & str_total & ".pdf")  'Save the Document into disk
@@ -3301,7 +3309,8 @@ Partial Public Class ImgEdit
 
                     End If
 
-                    arrManagment.Item(z) = Nothing
+                    ' The edited page stays in the table: the image file does not hold it yet.
+                    exportbitmap.Dispose()
                     RaiseEvent SaveMultipageProgress(totalpages - 1, z)
 
                 Next z
@@ -4436,7 +4445,7 @@ Partial Public Class ImgEdit
 #Region " Undo & Redo "
 
     Public Sub Undo()
-        If Not modManager Is Nothing AndAlso Not DisplayedBitmap Is Nothing AndAlso drawingObjects.Count = 0 Then
+        If Not modManager Is Nothing AndAlso Not DisplayedBitmap Is Nothing AndAlso drawingObjects.Count = 0 AndAlso modManager.CanUndo Then
             modManager.Undo()
             If IsMultipage = True Then
                 'Multipage
@@ -4453,7 +4462,7 @@ Partial Public Class ImgEdit
     End Sub
 
     Public Sub Redo()
-        If Not modManager Is Nothing AndAlso Not DisplayedBitmap Is Nothing AndAlso drawingObjects.Count = 0 Then
+        If Not modManager Is Nothing AndAlso Not DisplayedBitmap Is Nothing AndAlso drawingObjects.Count = 0 AndAlso modManager.CanRedo Then
             modManager.Redo()
             If IsMultipage = True Then
                 'Multipage

@@ -86,6 +86,8 @@ Friend Class Print
     ''' <remarks></remarks>
     Private Sub Insert(ByVal e As System.Drawing.Printing.PrintPageEventArgs)
         Try
+            ' The page printed before is done with once the next one is asked for.
+            If Img IsNot Nothing Then Img.Dispose()
 
             If NPages > 0 Then ' in case more than one frame exists
                 ' The frame must be selected before copying so that the page at PageCount is used.
@@ -136,6 +138,8 @@ Friend Class Print
                 PrintPage = False
             End If
         Catch ex As Exception
+            ' A page that cannot be made ends the job, or it would ask for the same page forever.
+            PrintPage = False
         End Try
     End Sub
 
@@ -156,6 +160,8 @@ Friend Class Print
         ' Set after drawing so the printed size follows the source page resolution.
         newimage.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
         g.Dispose()
+        ' The copy replaces the page that it was drawn from.
+        bm.Dispose()
         Return newimage
     End Function
 

@@ -29,22 +29,29 @@ Friend Class UndoRedo
         '-----------------------------------------
         'Insert a new bitmap into the stack
         If Not tmpprop Is Nothing Then
-            ' The entry last reached by Undo or Redo is added again ahead of the new image.
+            ' The entry last reached by Undo or Redo is added again ahead of the new image, once.
             arrImages.Add(tmpprop)
+            tmpprop = Nothing
         End If
-        ' The oldest entry is dropped, so every position moves down by one.
-        If arrImages.Count = pMaxValues Then
+        ' The oldest entries are dropped, so every position moves down by one for each.
+        While arrImages.Count >= pMaxValues
             arrImages.RemoveAt(0)
             arrPosition -= 1
-        End If
+        End While
         Dim oNewImage As New Properties(Page, Image)
         arrImages.Add(oNewImage)
         ' After every store the position is the newest entry, which is where Undo starts.
         arrPosition = arrImages.Count - 1
+        Can_Undo = arrPosition > 0
+        Can_Redo = False
     End Sub
 
     Friend Sub Clear_Table()
         arrImages.Clear()
+        arrPosition = 0
+        tmpprop = Nothing
+        Can_Undo = False
+        Can_Redo = False
     End Sub
 
 #End Region
@@ -90,7 +97,8 @@ Friend Class UndoRedo
         If arrPosition > 0 Then
             arrPosition -= 1
             tmpprop = CType(arrImages(arrPosition), Properties)
-            If arrPosition = 1 Then
+            Can_Redo = True
+            If arrPosition = 0 Then
                 Can_Undo = False
 
             Else
@@ -104,7 +112,8 @@ Friend Class UndoRedo
         If arrPosition < pMaxValues And arrPosition < arrImages.Count - 1 Then
             arrPosition += 1
             tmpprop = CType(arrImages(arrPosition), Properties)
-            If arrPosition = pMaxValues - 1 And arrPosition < arrImages.Count - 2 Then
+            Can_Undo = True
+            If arrPosition = pMaxValues - 1 Or arrPosition = arrImages.Count - 1 Then
                 Can_Redo = False
             Else
                 Can_Redo = True
