@@ -121,6 +121,8 @@ Public Class ManagerTests
         Dim ex As Exception = Assert.Throws(Of Exception)(Function() New clsImgManager(New FactAttribute))
         Assert.Equal("Error recognizing assembly. Unrecognized assembly.", ex.Message)
         Assert.Throws(Of Exception)(Function() New clsImgManager(Nothing))
+        ' An object from the framework is no component of the suite.
+        Assert.Throws(Of Exception)(Function() New clsImgManager(New Bitmap(1, 1)))
     End Sub
 
 End Class

@@ -83,7 +83,9 @@ Public Class clsImgManager
         Try
 
             Dim al As System.Reflection.Assembly = System.Reflection.Assembly.GetAssembly(f.GetType)
-            If CheckAssembly(al) = False Then Throw New Exception("Unrecognized assembly.")
+            ' The code that calls, the first frame of the stack outside this assembly, is checked as f is.
+            Dim caller As System.Reflection.Assembly = New StackTrace().GetFrames().Select(Function(s) s.GetMethod.DeclaringType.Assembly).First(Function(a) a IsNot GetType(clsImgManager).Assembly)
+            If CheckAssembly(al) = False OrElse CheckAssembly(caller) = False Then Throw New Exception("Unrecognized assembly.")
 
         Catch ex As Exception
             ' Every failure, including a Nothing argument, reaches the caller as a plain Exception
@@ -106,10 +108,8 @@ Public Class clsImgManager
             Dim part1 As String = accA.Substring(idx_, 31)
             Dim part2 As String = ff_.Substring(idx__, 31)
 
-            ' A component carrying this fixed token is accepted whatever the calling assembly is
-            ' signed with.
-            If part2 = "PublicKeyToken=b03f5f7f11d50a3a" Then Return True
-
+            ' GetCallingAssembly names this assembly, whose constructor calls CheckAssembly: the
+            ' component must carry the same token.
             Return part1.Equals(part2)
         Catch
             Return False
@@ -229,7 +229,10 @@ Public Class clsImgManager
         If CurrentFormat = OutputFormatEnum.PNG Then
             SavePNGImageFile(FileName, FImage)
         End If
+        FImage.Dispose()
 
+        ' A failed save throws; one of the five formats has been written.
+        Return [Enum].IsDefined(GetType(OutputFormatEnum), CurrentFormat)
     End Function
 
     Private Function SaveMultipageTiffFile(ByVal Filename As String, ByVal bmpImage As Bitmap, ByVal N_Pages As Integer, ByVal Compression As CompressionEnum) As Boolean
@@ -254,7 +257,9 @@ Public Class clsImgManager
             ' convert to bitonal
             If Compression <> CompressionEnum.LZW And Compression <> CompressionEnum.None Then
                 If page.PixelFormat <> System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
-                    page = Unmanaged.CopyTo1bb(page)
+                    Dim colour As System.Drawing.Image = page
+                    page = Unmanaged.CopyTo1bb(colour)
+                    colour.Dispose()
                 End If
             End If
 
@@ -273,6 +278,7 @@ Public Class clsImgManager
 
                 ' add to a multiframe tiff.
                 TiffPages.Append(Filename, page, Compression)
+                page.Dispose()
 
             End If
 
@@ -329,6 +335,7 @@ Public Class clsImgManager
 
         ' save the page
         TiffPages.Save(Filename, img, Compression)
+        img.Dispose()
         Save_Annotations(Filename)
     End Function
 
@@ -386,9 +393,12 @@ Public Class clsImgManager
                     ' "scan.tif.an2". Skipped entries leave gaps in the numbering, but the index
                     ' still matches the page position.
                     Fi = New System.IO.FileStream(Filename & ".an" & x, IO.FileMode.Create, IO.FileAccess.ReadWrite)
-                    B.Serialize(Fi, arrAnnotations.Item(x))
-                    Fi.Flush()
-                    Fi.Close()
+                    Try
+                        B.Serialize(Fi, arrAnnotations.Item(x))
+                        Fi.Flush()
+                    Finally
+                        Fi.Close()
+                    End Try
                     Fi.Dispose()
                     Fi = Nothing
                     B = Nothing
@@ -457,7 +467,7 @@ Public Class clsImgManager
             If CheckI >= 100 And CheckI < 1000 Then IMGName = "IMG" + "000" & CheckI
             If CheckI >= 1000 And CheckI < 10000 Then IMGName = "IMG" + "00" & CheckI
             If CheckI >= 10000 And CheckI < 100000 Then IMGName = "IMG" + "0" & CheckI
-            If CheckI >= 100000 And CheckI < 999999 Then IMGName = "IMG" & CheckI
+            If CheckI >= 100000 And CheckI <= 999999 Then IMGName = "IMG" & CheckI
             If CheckI > 999999 Then IMGName = ""
 
             Return IMGName
