@@ -7,8 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' The barcodes under data/barcodes were made by zint, an independent generator, with the texts
 ''' below; a test lays them on a white page as a scanner would give it. The reader keeps the check
-''' characters that zint adds (Code 93's PV, Code 11's 52, the EAN and UPC check digits) and
-''' drops Codabar's start and stop letters.
+''' characters that zint adds to Code 11 (52) and the EAN and UPC check digits, and drops Code
+''' 93's two check characters and Codabar's start and stop letters.
 ''' </summary>
 Public Class BarcodeReaderTests
 
@@ -29,13 +29,13 @@ Public Class BarcodeReaderTests
             Return New Object()() {
                 New Object() {"code11.png", Barcode_Type.Code11, "123-4552"},
                 New Object() {"code39.png", Barcode_Type.Code39, "BAR39"},
-                New Object() {"code93.png", Barcode_Type.Code93, "CODE93PV"},
+                New Object() {"code93.png", Barcode_Type.Code93, "CODE93"},
                 New Object() {"code128.png", Barcode_Type.Code128, "Code128"},
                 New Object() {"ean8.png", Barcode_Type.EAN8, "96385074"},
                 New Object() {"ean13.png", Barcode_Type.EAN13, "5901234123457"},
                 New Object() {"upca.png", Barcode_Type.UPCA, "036000291452"},
                 New Object() {"i2of5.png", Barcode_Type.Interleaved2of5, "12345678"},
-                New Object() {"codabar.png", Barcode_Type.Codabar, "40156"}}
+                New Object() {"codabar.png", Barcode_Type.Codabar, "40+56"}}
         End Get
     End Property
 
@@ -83,6 +83,19 @@ Public Class BarcodeReaderTests
             Assert.Equal(New String() {"Code39:BAR39"}, Read(image, Barcode_Type.Code39, ScanDirection.All))
             If t.Value <> 0 Then Assert.Empty(Read(image, Barcode_Type.Code39, ScanDirection.LeftToRight))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ACodeNearTheRightEdgeBehindAMarkIsRead()
+        ' A line left of the code, and a quiet zone of 24 pixels, narrower than 25, up to the edge.
+        Dim code As New Bitmap(Path.Combine("data", "barcodes", "code93.png"))
+        Dim image As New Bitmap(60 + code.Width + 24, 400)
+        Using g As Graphics = Graphics.FromImage(image)
+            g.Clear(Color.White)
+            g.FillRectangle(Brushes.Black, 10, 0, 3, 400)
+            g.DrawImage(code, 60, 80, code.Width, code.Height)
+        End Using
+        Assert.Equal(New String() {"Code93:CODE93"}, Read(image, Barcode_Type.Code93, ScanDirection.LeftToRight))
     End Sub
 
     <Fact>

@@ -175,8 +175,9 @@ Friend Class BarcodeScanner
 
     ''' <summary>
     ''' Returns 0 for narrow, 1 for wide, and -1 when the width is beyond the tolerance from both.
-    ''' Bit-by-bit mode adds 2 and 3 for three and four units. A wider bar there, or a unit of 0,
-    ''' reaches End Function and yields 0.
+    ''' Bit-by-bit mode adds 2 and 3 for three and four units, and gives -1 only for a width beyond
+    ''' the tolerance outside the narrow to wide range. A wider bar there, or a unit of 0, reaches
+    ''' End Function and yields 0.
     ''' </summary>
     Private Function NWBarType(ByVal Width As Integer, ByVal isBitToBit As Boolean, ByVal Alg As Boolean) As Integer
 
@@ -200,7 +201,8 @@ Friend Class BarcodeScanner
             '/ ==========================================================================================
 
         Else
-            dbl = Math.Min(Math.Abs(Width - cNWidth), Math.Abs(Width - cWWidth))
+            ' The widths of two and three units lie between the narrow and the wide bar.
+            dbl = Math.Max(0, Math.Max(cNWidth - Width, Width - cWWidth))
             Dim dblTolerance As Double = (cWWidth - cNWidth) * cBCDef.PctNWTolerance
 
 
@@ -210,7 +212,6 @@ Friend Class BarcodeScanner
                 ' give 1, 5 to 6 give 2, and 7 to 8 give 3.
                 vValuMin = Math.Round(((cWWidth / cBCDef.BarWidths)), MidpointRounding.AwayFromZero)
                 If vValuMin <> 0 Then
-                    ' The -1 check still measures against the narrow and wide widths only.
                     If dbl > dblTolerance Then Return -1
 
                     If Width <= vValuMin Then
@@ -276,9 +277,9 @@ Friend Class BarcodeScanner
 
         If (cBCDef.IsBarcodeBitByBit) Then
             ' This covers the rest of the row, stops at the first bar wider than 25 pixels, and
-            ' skips indices past the array.
+            ' skips the row's last bar and the unused slots of the array after it.
             For i = 0 To nBar - 3
-                If (Pos + i < cBarWidth.Length - 1) Then
+                If (Pos + i < nBar - 1) Then
                     tmp = cBarWidth(Pos + i)
                     If (tmp > 25) Then
                         Exit For

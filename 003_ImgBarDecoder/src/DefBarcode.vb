@@ -575,7 +575,7 @@ Class DefBarcode
         ' .
         value(14) = New BarcodeSymbols(14, ".", "", "WNWNWNN")
         ' +
-        value(15) = New BarcodeSymbols(15, "+", "", "NNWWWWW")
+        value(15) = New BarcodeSymbols(15, "+", "", "NNWNWNW")
 
         Dim bar As BarcodeSymbols
         For i As Integer = 0 To 15
@@ -871,7 +871,8 @@ Class DefBarcode
 
     ''' <summary>
     ''' Decodes Code 93 with the same scan as DecodeNarrow: six-element symbols after the start,
-    ''' with the stop read once six or fewer elements remain.
+    ''' with the stop read once six or fewer elements remain. The two characters before the stop
+    ''' are the check characters, which are no part of the text.
     ''' </summary>
     Friend Function Decode93(ByVal symbol As String, ByVal offset As Integer) As String
         Dim bar As BarcodeSymbols = Nothing
@@ -903,7 +904,7 @@ Class DefBarcode
                 If bar Is Nothing Then
                     Return ""
                 Else
-                    Return strSymbol.ToString
+                    Return If(strSymbol.Length > 2, strSymbol.ToString(0, strSymbol.Length - 2), "")
                 End If
             Else
                 Return ""

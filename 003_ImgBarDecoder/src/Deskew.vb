@@ -15,14 +15,18 @@ Friend Class Deskew
     Friend Function Start(ByVal bmp As Bitmap) As Double
         Dim nw As New Deskew
         Dim yy As Integer = 0
+        ' A row found on an earlier page does not count for this one.
+        FoundData = False
         ' IsBlack reads cBitMask, so this must run before Scan. With all masks at 0, every pixel
         ' reads as black.
         CreateBitMask()
         yy = Scan(bmp)
         Dim angle As Double = 0
         If FoundData Then
-            Dim imageDeskew As New ImageDeskew(Me.CropImage(bmp, 0, yy))
+            Dim band As Bitmap = Me.CropImage(bmp, 0, yy)
+            Dim imageDeskew As New ImageDeskew(band)
             Dim skewAngle As Double = imageDeskew.GetSkewAngle()
+            band.Dispose()
             angle = -skewAngle
         Else
             Dim imageDeskew As New ImageDeskew(bmp)
@@ -106,7 +110,7 @@ Friend Class Deskew
 
         ' Example: height 3000 and y 1200 give a band 600 rows tall. New Bitmap(w, h) is 32bpp
         ' ARGB, so the crop is no longer 1bpp.
-        Dim cropedImage As New Bitmap(bmp.Width, CInt(System.Math.Round(CDec(bmp.Height - y)) / 3))
+        Dim cropedImage As New Bitmap(bmp.Width, Math.Max(1, CInt(System.Math.Round(CDec(bmp.Height - y)) / 3)))
         cropedImage.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
         Dim g As Graphics = Graphics.FromImage(cropedImage)
         g.DrawImage(bmp, New Rectangle(0, 0, cropedImage.Width, cropedImage.Height), x, y, cropedImage.Width, _
