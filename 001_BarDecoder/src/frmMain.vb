@@ -65,7 +65,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub BarcodeReader_Scan_Result(ByVal BarcodeType As String, ByVal Result As String) Handles BarcodeReader.Scan_Result
         ResultCount += 1
-        BarcodeResult &= "Barcode: " + Result & "Type: " & BarcodeType + vbNewLine
+        BarcodeResult &= "Barcode: " + Result & ", Type: " & BarcodeType + vbNewLine
     End Sub
 
     Private Sub mnuOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuOpen.Click
@@ -364,10 +364,12 @@ Partial Public Class frmMain
 
     Private Sub tsbtnPageDown_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbtnPageDown.Click
         ImgEdit1.PreviousPage()
+        tstxtPages.Text = ImgEdit1.Selected_Page.ToString
     End Sub
 
     Private Sub tsbtnPageUp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbtnPageUp.Click
         ImgEdit1.NextPage()
+        tstxtPages.Text = ImgEdit1.Selected_Page.ToString
     End Sub
 
     Private Sub tsbtnActualSize_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbtnActualSize.Click
