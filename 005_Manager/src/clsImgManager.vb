@@ -231,7 +231,7 @@ Public Class clsImgManager
         End If
         FImage.Dispose()
 
-        ' A failed save throws; one of the five formats has been written.
+        ' True once the image is written in one of the five formats; a failed save throws.
         Return [Enum].IsDefined(GetType(OutputFormatEnum), CurrentFormat)
     End Function
 
