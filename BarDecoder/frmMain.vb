@@ -397,9 +397,7 @@ Partial Public Class frmMain
     Private Sub mnuReadBarcodes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuReadBarcodes.Click
         BarcodeResult = ""
         ResultCount = 0
-        Dim ImageFileName As String = ""
-        Dim BarImage As Bitmap = Nothing
-        BarImage = ImgEdit1.GetDisplayedImage
+        Dim BarImage As Bitmap = ImgEdit1.GetDisplayedImage
         ' With no image displayed the read is skipped entirely and no message box appears.
         If BarImage Is Nothing Then Exit Sub
 
