@@ -221,11 +221,9 @@ Public Class GraphicObjectCollection
     Public Class GraphicObjectEnumerator
         Implements System.Collections.IEnumerator
         Private baseEnumerator As IEnumerator
-        Private temp As IEnumerable
 
         Public Sub New(ByVal mappings As GraphicObjectCollection)
-            Me.temp = CType(mappings, IEnumerable)
-            Me.baseEnumerator = Me.temp.GetEnumerator
+            Me.baseEnumerator = CType(mappings, IEnumerable).GetEnumerator
         End Sub
 
         Public ReadOnly Property Current() As GraphicObject
