@@ -17,7 +17,6 @@ Friend Class BarcodeScanner
     Dim cNWidth, cWWidth As Integer
     Dim cBCDef As BarcodeDef
     Dim cResult As BarcodesResultCollection
-    Dim ImageBits As String = ""
     Dim BarCodeAlgoritm As Boolean = False
 
     ReadOnly Property Result() As BarcodesResultCollection
@@ -139,12 +138,6 @@ Friend Class BarcodeScanner
                     End While
                     x -= 1
 
-                    Dim y1 As String = ""
-
-
-                    y1 += sBuilderTMP.ToString
-
-
                     'prüfen, ob w-space davor und dahinter liegende balken
                     nW = (cBarWidth(nAnfang - 1) >= cBCDef.PctMinWhiteSpace * cWWidth)
                     If nW Then nW = (x < nBar - 1)  'rechts weiteren balken gab
@@ -206,32 +199,32 @@ Friend Class BarcodeScanner
             Dim dblTolerance As Double = (cWWidth - cNWidth) * cBCDef.PctNWTolerance
 
 
-            Dim vValuMin As Double
+            Dim unit As Double
             If Alg = True Then
                 ' Example: wide 8 and BarWidths 4 give a unit of 2. Widths up to 2 give 0, 3 to 4
                 ' give 1, 5 to 6 give 2, and 7 to 8 give 3.
-                vValuMin = Math.Round(((cWWidth / cBCDef.BarWidths)), MidpointRounding.AwayFromZero)
-                If vValuMin <> 0 Then
+                unit = Math.Round(((cWWidth / cBCDef.BarWidths)), MidpointRounding.AwayFromZero)
+                If unit <> 0 Then
                     If dbl > dblTolerance Then Return -1
 
-                    If Width <= vValuMin Then
+                    If Width <= unit Then
                         Return 0
 
                     End If
 
 
-                    If Width > vValuMin And Width <= vValuMin * 2 Then
+                    If Width > unit And Width <= unit * 2 Then
                         Return 1
                     End If
 
 
-                    If Width > vValuMin * 2 And Width <= vValuMin * 3 Then
+                    If Width > unit * 2 And Width <= unit * 3 Then
                         Return 2
 
                     End If
 
 
-                    If Width > vValuMin * 3 And Width <= vValuMin * 4 Then
+                    If Width > unit * 3 And Width <= unit * 4 Then
                         Return 3
                     End If
 
@@ -240,10 +233,10 @@ Friend Class BarcodeScanner
             Else
                 ' Math.Round without a mode rounds halves to even. Wide 10 over 4 gives a unit of
                 ' 2 here but 3 in the other branch.
-                vValuMin = Math.Round(cWWidth / cBCDef.BarWidths)
-                If vValuMin <> 0 Then
+                unit = Math.Round(cWWidth / cBCDef.BarWidths)
+                If unit <> 0 Then
                     Dim d As Integer
-                    d = CInt(Math.Round(Width / vValuMin))
+                    d = CInt(Math.Round(Width / unit))
                     If dbl > dblTolerance Then Return -1
                     If d = 1 Then
                         Return 0
