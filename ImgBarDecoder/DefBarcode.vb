@@ -32,19 +32,19 @@ Class DefBarcode
     ''' <summary>
     ''' Keys are encoding strings, compared without regard to case. The String.Compare calls below
     ''' also pass True to ignore case. So "nnn" and "NNN" match the same entry, which matters for
-    ''' the lowercase parity keys in hash2.
+    ''' the lowercase parity keys in parityHash.
     ''' </summary>
     Dim hash As New Hashtable(CaseInsensitiveHashCodeProvider.Default, CaseInsensitiveComparer.Default)
     ''' <summary>
-    ''' Only the EAN tables use hash1: it holds the right-half digit encodings. They repeat the
+    ''' Only the EAN tables use rightHash: it holds the right-half digit encodings. They repeat the
     ''' left-half odd encodings, so they need their own table.
     ''' </summary>
-    Dim hash1 As New Hashtable(CaseInsensitiveHashCodeProvider.Default, CaseInsensitiveComparer.Default)
+    Dim rightHash As New Hashtable(CaseInsensitiveHashCodeProvider.Default, CaseInsensitiveComparer.Default)
     ''' <summary>
-    ''' Only the EAN tables use hash2: it maps a six-letter parity pattern of the left half to the
+    ''' Only the EAN tables use parityHash: it maps a six-letter parity pattern of the left half to the
     ''' leading digit that pattern implies.
     ''' </summary>
-    Dim hash2 As New Hashtable(CaseInsensitiveHashCodeProvider.Default, CaseInsensitiveComparer.Default)
+    Dim parityHash As New Hashtable(CaseInsensitiveHashCodeProvider.Default, CaseInsensitiveComparer.Default)
     Dim CodeType As BarcodeType
 
     ''' <summary>
@@ -430,15 +430,15 @@ Class DefBarcode
             bar = New BarcodeSymbols(value(i).Value, value(i).Text, value(i).Parity, value(i).Encoding)
             hash.Add(bar.Encoding, bar)
         Next
-        ' Right-half ('a') encodings equal the odd ones, so they go in hash1 instead.
+        ' Right-half ('a') encodings equal the odd ones, so they go in rightHash instead.
         For i As Integer = 20 To 29
             bar = New BarcodeSymbols(value(i).Value, value(i).Text, value(i).Parity, value(i).Encoding)
-            hash1.Add(bar.Encoding, bar)
+            rightHash.Add(bar.Encoding, bar)
         Next
         ' Keys are six parity letters and values 30 to 39. Text holds the implied first digit.
         For i As Integer = 30 To 39
             bar = New BarcodeSymbols(value(i).Value, value(i).Text, value(i).Parity, value(i).Encoding)
-            hash2.Add(bar.Encoding, bar)
+            parityHash.Add(bar.Encoding, bar)
         Next
 
 
@@ -514,11 +514,11 @@ Class DefBarcode
         Next
         For i As Integer = 20 To 29
             bar = New BarcodeSymbols(value(i).Value, value(i).Text, value(i).Parity, value(i).Encoding)
-            hash1.Add(bar.Encoding, bar)
+            rightHash.Add(bar.Encoding, bar)
         Next
         For i As Integer = 30 To 39
             bar = New BarcodeSymbols(value(i).Value, value(i).Text, value(i).Parity, value(i).Encoding)
-            hash2.Add(bar.Encoding, bar)
+            parityHash.Add(bar.Encoding, bar)
         Next
 
         StartSymbolA = New BarcodeSymbols(-1, "Start", "", "NNN")
@@ -879,8 +879,6 @@ Class DefBarcode
         Dim strSymbol As New StringBuilder
         Dim current As Integer
         Dim symb As String
-        Dim bars As Integer = 0
-        Dim width1 As Integer = 0
         current = offset
         If symbol.Length < MinBarCount Then Return ""
         symb = symbol.Substring(current, StartSymbolA.Encoding.Length)
@@ -929,10 +927,7 @@ Class DefBarcode
         Dim first As String = ""
         Dim current As Integer
         Dim symb As String
-        Dim bars As Integer = 0
-        Dim width1 As Integer = 0
         current = offset
-        Dim EANparity As String = ""
         over = False
         ' EAN input must have an exact length: start + BarcodeLength + stop. EAN-13 and UPC-A need
         ' 3 + 53 + 3 = 59 elements; EAN-8 needs 3 + 37 + 3 = 43.
@@ -953,7 +948,7 @@ Class DefBarcode
                 If Not over Then
                     bar = hash(symb)
                 Else
-                    bar = hash1(symb)
+                    bar = rightHash(symb)
                 End If
 
                 ' No left-half or right-half table has the key "NNNN". So at the centre the lookup
@@ -965,12 +960,12 @@ Class DefBarcode
                     Else
                         ' currentParity holds the 'o'/'e' letters of the left-half digits. For
                         ' EAN-13, six letters such as "oeoeoe" give the implied first digit 7. For
-                        ' EAN-8 the pattern has four letters, so hash2 misses and first stays "".
-                        centerBar = hash2(currentParity.ToString())
+                        ' EAN-8 the pattern has four letters, so parityHash misses and first stays "".
+                        centerBar = parityHash(currentParity.ToString())
                         If Not centerBar Is Nothing Then
                             first = centerBar.Text
                         End If
-                        ' After the centre, lookups switch to hash1, so only right-half encodings
+                        ' After the centre, lookups switch to rightHash, so only right-half encodings
                         ' are accepted.
                         over = True
                         current += CenterSymbol.Encoding.Length
@@ -978,7 +973,6 @@ Class DefBarcode
                 Else
                     strSymbol.Append(bar.Text)
                     currentParity.Append(bar.Parity)
-                    EANparity += bar.Parity
                     current += bar.Encoding.Length
                 End If
             ElseIf symbol.Length - current >= StopSymbolA.Encoding.Length Then
@@ -1035,15 +1029,11 @@ Class DefBarcode
         Dim center As String = ""
         Dim over As Boolean
         Dim cont As Boolean
-        Dim centerBar As BarcodeSymbols
         Dim strSymbol As New StringBuilder
-        Dim currentParity As New StringBuilder
         Dim right As Boolean
-        Dim first As String = ""
         Dim current As Integer
         Dim symb As String = ""
         current = offset
-        centerBar = Nothing
         bar = Nothing
         over = False
         right = False
@@ -1111,7 +1101,7 @@ Class DefBarcode
                 bar = hash(symb)
 
                 If bar Is Nothing Then
-                    If (center <> CenterSymbol.Encoding.ToString) Then
+                    If (center <> CenterSymbol.Encoding) Then
                         Exit While
                     End If
                     current += CenterSymbol.Encoding.Length
@@ -1189,21 +1179,16 @@ Class DefBarcode
     ''' </summary>
     Friend Function Decode128(ByVal symbol As String, ByVal offset As Integer) As String
         Dim bar As BarcodeSymbols = Nothing
-        Dim center As String
         Dim over As Boolean
         Dim strSymbol As New StringBuilder
-        Dim currentParity As New StringBuilder
-        Dim left As Boolean
-        Dim first As String = ""
         Dim current As Integer
         Dim symb As String
 
         current = offset
         over = False
-        left = False
 
-        Dim text As String = ""
-        Dim s2 As String = ""
+        Dim codeSet As String = ""
+        Dim symbolText As String = ""
         Dim stoplen As Integer = 0
         ' symbol.Length is read first, so a Nothing symbol raises here, before any Substring call.
         If symbol.Length < MinBarCount Then Return ""
@@ -1217,7 +1202,7 @@ Class DefBarcode
                 over = False
             Else
                 over = True
-                text = "A"
+                codeSet = "A"
                 current += StartSymbolA.Encoding.Length
             End If
         End If
@@ -1229,7 +1214,7 @@ Class DefBarcode
                 over = False
             Else
                 over = True
-                text = "B"
+                codeSet = "B"
                 current += StartSymbolB.Encoding.Length
             End If
         End If
@@ -1241,7 +1226,7 @@ Class DefBarcode
                 over = False
             Else
                 over = True
-                text = "C"
+                codeSet = "C"
                 current += StartSymbolC.Encoding.Length
             End If
         End If
@@ -1251,7 +1236,6 @@ Class DefBarcode
             ' Six or fewer go to the stop check.
             If symbol.Length - current > SymbolLength Then
                 symb = symbol.Substring(current, SymbolLength)
-                center = symbol.Substring(current, CenterSymbol.Encoding.Length)
                 bar = hash(symb)
 
                 If bar Is Nothing Then
@@ -1260,40 +1244,39 @@ Class DefBarcode
 
                     ' The active set picks the column: Text for A, Text1 for B, Text2 for C. In
                     ' set C each symbol adds two digits, for example value 7 adds "07".
-                    If text = "A" Then
-                        s2 = bar.Text
+                    If codeSet = "A" Then
+                        symbolText = bar.Text
                     End If
-                    If text = "B" Then
-                        s2 = bar.Text1
+                    If codeSet = "B" Then
+                        symbolText = bar.Text1
                     End If
-                    If text = "C" Then
-                        s2 = bar.Text2
+                    If codeSet = "C" Then
+                        symbolText = bar.Text2
                     End If
 
                     ' A code-set switch changes the set for every later symbol and adds no text.
                     ' Value 100 switches to B from set A or C; value 101 switches to A from set B
                     ' or C; value 99 switches to C.
-                    If s2 = "Code A" Then
-                        text = "A"
-                        s2 = ""
+                    If symbolText = "Code A" Then
+                        codeSet = "A"
+                        symbolText = ""
                     End If
-                    If s2 = "Code B" Then
-                        text = "B"
-                        s2 = ""
+                    If symbolText = "Code B" Then
+                        codeSet = "B"
+                        symbolText = ""
                     End If
-                    If s2 = "Code C" Then
-                        text = "C"
-                        s2 = ""
+                    If symbolText = "Code C" Then
+                        codeSet = "C"
+                        symbolText = ""
                     End If
 
                     ' StopSymbolA is in hash with the text "STOP". It is read as an ordinary
                     ' six-element symbol while more than six elements remain, and it is kept out
                     ' of the text and out of stoplen. With the one-element "W" read next, a stop
                     ' takes seven elements.
-                    If s2 <> "STOP" Then
-                        stoplen = s2.Length
-                        strSymbol.Append(s2)
-                        currentParity.Append(bar.Parity)
+                    If symbolText <> "STOP" Then
+                        stoplen = symbolText.Length
+                        strSymbol.Append(symbolText)
                     End If
                     current += bar.Encoding.Length
                 End If
@@ -1306,13 +1289,11 @@ Class DefBarcode
                     If bar Is Nothing Then
                         Return ""
                     Else
-                        Dim s3 As String = ""
                         ' The last symbol before the stop is dropped from the result; stoplen is
                         ' the text length of that symbol. Example, start C, then "12", "34" and a
                         ' final "56": strSymbol is "123456", stoplen is 2, and the result is
                         ' "1234".
-                        s3 = Mid(strSymbol.ToString, 1, strSymbol.Length - stoplen)
-                        Return s3
+                        Return Mid(strSymbol.ToString, 1, strSymbol.Length - stoplen)
                     End If
                 Else
                     Return ""
