@@ -10,17 +10,14 @@ Imports System.Runtime.InteropServices
 Friend Class Deskew
     Private cBitMask() As Byte = New Byte(7) {}
     Private cScanRow() As Byte
-    Dim cOffset, cLength As Integer
     Dim FoundData As Boolean = False
     Friend Function Start(ByVal bmp As Bitmap) As Double
-        Dim nw As New Deskew
-        Dim yy As Integer = 0
         ' A row found on an earlier page does not count for this one.
         FoundData = False
         ' IsBlack reads cBitMask, so this must run before Scan. With all masks at 0, every pixel
         ' reads as black.
         CreateBitMask()
-        yy = Scan(bmp)
+        Dim yy As Integer = Scan(bmp)
         Dim angle As Double = 0
         If FoundData Then
             Dim band As Bitmap = Me.CropImage(bmp, 0, yy)
