@@ -4,8 +4,8 @@ Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Threading
 Imports FreeImageAPI
-Imports ImgEdit.Annotations
-Imports ImgEdit.Manager.clsImgManager
+Imports Annotations
+Imports Manager.clsImgManager
 
 <LicenseProvider(GetType(ImgEdit.ImgEditLicense))> _
 Partial Public Class ImgEdit

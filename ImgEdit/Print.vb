@@ -1,4 +1,4 @@
-Imports ImgAnnotations
+Imports ImgEdit.ImgAnnotations
 Imports System.Drawing.Printing
 Imports Manager.clsImgManager
 
