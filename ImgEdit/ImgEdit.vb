@@ -151,14 +151,14 @@ Partial Public Class ImgEdit
 
         Dim g As Graphics = e.Graphics
         rc = Me.ClientRectangle
-        Dim myBrush As New Pen(Color.FromArgb(0, 0, 0))
+        Dim borderPen As New Pen(Color.FromArgb(0, 0, 0))
 
 
         Pwidth = DisplayedBitmap.Width * Zoom
         Pheight = DisplayedBitmap.Height * Zoom
         Px = IIf(rc.Width < Pwidth, Me.AutoScrollPosition.X, (rc.Width - Pwidth) / 2)
         Py = IIf(rc.Height < Pheight, Me.AutoScrollPosition.Y, (rc.Height - Pheight) / 2)
-        g.DrawRectangle(myBrush, Px - 1, Py - 1, Pwidth + 1, Pheight + 1)
+        g.DrawRectangle(borderPen, Px - 1, Py - 1, Pwidth + 1, Pheight + 1)
 
         If Not DraggingAnnotations Then
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
@@ -186,7 +186,7 @@ Partial Public Class ImgEdit
             g.DrawString("ImgEdit - Demo" & vbNewLine & "www.vendor.example", New Font("Arial", 24, FontStyle.Bold), sb, 10, 10, sf)
         End If
 
-        myBrush.Dispose()
+        borderPen.Dispose()
     End Sub
 
     Private Sub ImgEdit_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
@@ -310,8 +310,8 @@ Partial Public Class ImgEdit
         If IsEditAnnotationEnabled Then
             If selectionDragging Then
                 ' The top-most annotation that the box holds whole is selected.
-                Dim corner1 As Point = gscTogoc(selectionRect.X, selectionRect.Y)
-                Dim corner2 As Point = gscTogoc(e.X, e.Y)
+                Dim corner1 As Point = ScreenToImage(selectionRect.X, selectionRect.Y)
+                Dim corner2 As Point = ScreenToImage(e.X, e.Y)
                 NormalizePoints(corner1, corner2)
                 Dim box As New Rectangle(corner1.X, corner1.Y, corner2.X - corner1.X, corner2.Y - corner1.Y)
                 For i As Integer = drawingObjects.Count - 1 To 0 Step -1
@@ -341,7 +341,7 @@ Partial Public Class ImgEdit
         If IsNewAnnotation Then
             If Not NewAnnotationEnabled Then Exit Sub
             NewAnnotationEnabled = False
-            Dim markerpos As Point = gscTogoc(e.X, e.Y)
+            Dim markerpos As Point = ScreenToImage(e.X, e.Y)
             ann_x_Final = markerpos.X
             ann_y_Final = markerpos.Y
             Dim corner1 As New Point(ann_x_Start, ann_y_Start)
@@ -383,8 +383,7 @@ Partial Public Class ImgEdit
 
 
     Private Sub frame_ZoomChanged(ByVal zoom As Double) Handles frame.ZoomChanged
-        tempZoom = 0
-        tempZoom = tempZoom + (zoom * 10)
+        tempZoom = zoom * 10
         If tempZoom = 10 Then tempZoom = 0
         RepaintCroppedPicture()
 
@@ -715,8 +714,7 @@ Partial Public Class ImgEdit
                 End If
             Next
 
-            Dim m_ann As Annotations.GraphicObjectCollection = GetUpdatedAnnotations(0)
-            drawingObjects = m_ann
+            drawingObjects = GetUpdatedAnnotations(0)
         Catch ex As Exception
 
         End Try
@@ -806,7 +804,7 @@ Partial Public Class ImgEdit
 
         If [Option] = ImageFit.BestFit Then
             Dim ClientRC As Rectangle = Me.ClientRectangle
-            ImgFit = 0
+            ImgFit = ImageFit.BestFit
             If Me.VScroll Then ClientRC.Width += 16
             If Me.HScroll Then ClientRC.Height += 16
             Zoom = Math.Min(CSng(ClientRC.Width) / (DisplayedBitmap.Width + 10), CSng(ClientRC.Height) / (DisplayedBitmap.Height + 10))
@@ -817,7 +815,7 @@ Partial Public Class ImgEdit
 
         If [Option] = ImageFit.FitToWidth Then
             Dim ClientRC As Rectangle = Me.ClientRectangle
-            ImgFit = 1
+            ImgFit = ImageFit.FitToWidth
             If Me.VScroll Then ClientRC.Width += 16
             If Me.HScroll Then ClientRC.Height += 16
             Zoom = CSng(ClientRC.Width) / (DisplayedBitmap.Width + 50)
@@ -827,7 +825,7 @@ Partial Public Class ImgEdit
         End If
 
         If [Option] = ImageFit.OriginalSize Then
-            ImgFit = 2
+            ImgFit = ImageFit.OriginalSize
             Zoom = 1
             If Repaint Then UpdateZoom()
         End If
@@ -1091,12 +1089,10 @@ Partial Public Class ImgEdit
         If DisplayedBitmap Is Nothing Then Exit Sub
         If IsMultipage = False Then Exit Sub
         If SelectedPage < N_Pages - 1 Then
-            Dim i As Integer
             SelectedPage = SelectedPage + 1
             'Display
 
-            Dim index_Image As Integer = -1
-            index_Image = VerifyImage(SelectedPage)
+            Dim index_Image As Integer = VerifyImage(SelectedPage)
 
             If index_Image = -1 Then
                 DisplayedBitmap.Dispose()
@@ -1111,14 +1107,10 @@ Partial Public Class ImgEdit
             SelectedObject = Nothing
             DeleteAllObjects()
 
-            Dim index_Ann As Integer = -1
-            index_Ann = VerifyAnnotations(SelectedPage)
-
-            i = 0
+            Dim index_Ann As Integer = VerifyAnnotations(SelectedPage)
 
             If index_Ann <> -1 Then
-                Dim m_ann As Annotations.GraphicObjectCollection = GetUpdatedAnnotations(SelectedPage)
-                drawingObjects = m_ann
+                drawingObjects = GetUpdatedAnnotations(SelectedPage)
             End If
 
             modManager.Store(SelectedPage, CType(DisplayedBitmap.Clone, Bitmap))
@@ -1138,12 +1130,10 @@ Partial Public Class ImgEdit
         If DisplayedBitmap Is Nothing Then Exit Sub
         If IsMultipage = False Then Exit Sub
         If SelectedPage > 0 Then
-            Dim i As Integer
             SelectedPage = SelectedPage - 1
             'Display
 
-            Dim index_Image As Integer = -1
-            index_Image = VerifyImage(SelectedPage)
+            Dim index_Image As Integer = VerifyImage(SelectedPage)
 
             If index_Image = -1 Then
                 DisplayedBitmap.Dispose()
@@ -1158,14 +1148,10 @@ Partial Public Class ImgEdit
             SelectedObject = Nothing
             DeleteAllObjects()
 
-            Dim index_Ann As Integer = -1
-            index_Ann = VerifyAnnotations(SelectedPage)
-
-            i = 0
+            Dim index_Ann As Integer = VerifyAnnotations(SelectedPage)
 
             If index_Ann <> -1 Then
-                Dim m_ann As Annotations.GraphicObjectCollection = GetUpdatedAnnotations(SelectedPage)
-                drawingObjects = m_ann
+                drawingObjects = GetUpdatedAnnotations(SelectedPage)
             End If
 
 
@@ -1187,10 +1173,8 @@ Partial Public Class ImgEdit
         If DisplayedBitmap Is Nothing Then Exit Sub
         If IsMultipage = False Then Exit Sub
         If SelectedPage >= 0 And SelectedPage <= N_Pages - 1 Then
-            Dim i As Integer
             'Display
-            Dim index_Image As Integer = -1
-            index_Image = VerifyImage(Page)
+            Dim index_Image As Integer = VerifyImage(Page)
 
             If index_Image = -1 Then
                 DisplayedBitmap.Dispose()
@@ -1206,14 +1190,10 @@ Partial Public Class ImgEdit
             SelectedObject = Nothing
             DeleteAllObjects()
 
-            Dim index_Ann As Integer = -1
-            index_Ann = VerifyAnnotations(SelectedPage)
-
-            i = 0
+            Dim index_Ann As Integer = VerifyAnnotations(SelectedPage)
 
             If index_Ann <> -1 Then
-                Dim m_ann As Annotations.GraphicObjectCollection = GetUpdatedAnnotations(SelectedPage)
-                drawingObjects = m_ann
+                drawingObjects = GetUpdatedAnnotations(SelectedPage)
             End If
 
             modManager.Store(SelectedPage, CType(DisplayedBitmap.Clone, Bitmap))
@@ -1233,7 +1213,6 @@ Partial Public Class ImgEdit
 
 
         'Get the picture and draw it on the working surface
-        tmpBitmap = Nothing
         tmpBitmap = New Bitmap(Pwidth, Pheight)
         tmpBitmap.SetResolution(96, 96)
         Dim g As Graphics = Graphics.FromImage(tmpBitmap)
@@ -1416,36 +1395,36 @@ Partial Public Class ImgEdit
             If Var_Filetype_Ori = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF And Var_Filetype_New = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF Then
 
                 'Everything its all right, now let's append the page
-                Dim Compar_Selection As UInt32 = 0  'Create a new multibitmap
-                Dim Compar_Container As UInt32 = 0  'Open the Tiff File in order to get the pages of 
-                Dim Actual_Page As UInt32 = 0               'Just a pointer to the locked files (Container)
-                Compar_Selection = FreeImage.OpenMultiBitmap(Var_Filetype_Ori, FileName, False, False, True, 0)
-                Compar_Container = FreeImage.OpenMultiBitmap(Var_Filetype_New, New_Filename, False, True, True, 0)
+                Dim targetBitmap As UInt32 = 0  'The open file that takes the pages
+                Dim sourceBitmap As UInt32 = 0  'The open file the pages come from
+                Dim lockedPage As UInt32 = 0    'A page of the source, locked while it is copied
+                targetBitmap = FreeImage.OpenMultiBitmap(Var_Filetype_Ori, FileName, False, False, True, 0)
+                sourceBitmap = FreeImage.OpenMultiBitmap(Var_Filetype_New, New_Filename, False, True, True, 0)
 
                 'Tests
-                If Compar_Selection = 0 Or Compar_Container = 0 Then
-                    If Compar_Selection <> 0 Then FreeImage.CloseMultiBitmap(Compar_Selection, 0)
-                    If Compar_Container <> 0 Then FreeImage.CloseMultiBitmap(Compar_Container, 0) : Exit Sub
+                If targetBitmap = 0 Or sourceBitmap = 0 Then
+                    If targetBitmap <> 0 Then FreeImage.CloseMultiBitmap(targetBitmap, 0)
+                    If sourceBitmap <> 0 Then FreeImage.CloseMultiBitmap(sourceBitmap, 0) : Exit Sub
                 Else
 
-                    totalpages = FreeImage.GetPageCount(Compar_Container)
+                    totalpages = FreeImage.GetPageCount(sourceBitmap)
                     Dim i As Integer = 0
 
                     'Next Tests
                     If EndPage > totalpages - 1 Then
-                        FreeImage.CloseMultiBitmap(Compar_Container, 0)
-                        FreeImage.CloseMultiBitmap(Compar_Selection, 0)
+                        FreeImage.CloseMultiBitmap(sourceBitmap, 0)
+                        FreeImage.CloseMultiBitmap(targetBitmap, 0)
                         Exit Sub
                     End If
 
                     'Now Let's do Append Page
                     For i = StartPage To EndPage
-                        Actual_Page = FreeImage.LockPage(Compar_Container, i)
-                        FreeImage.AppendPage(Compar_Selection, Actual_Page)
-                        FreeImage.UnlockPage(Compar_Container, Actual_Page, False)
+                        lockedPage = FreeImage.LockPage(sourceBitmap, i)
+                        FreeImage.AppendPage(targetBitmap, lockedPage)
+                        FreeImage.UnlockPage(sourceBitmap, lockedPage, False)
                     Next
-                    FreeImage.CloseMultiBitmap(Compar_Container, 0)
-                    FreeImage.CloseMultiBitmap(Compar_Selection, 0)
+                    FreeImage.CloseMultiBitmap(sourceBitmap, 0)
+                    FreeImage.CloseMultiBitmap(targetBitmap, 0)
 
                     Dim pages_added As Integer = 0
                     If StartPage = EndPage Then
@@ -1501,37 +1480,37 @@ Partial Public Class ImgEdit
             If Var_Filetype_Ori = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF And Var_Filetype_New = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF Then
                 'Everything its all right, now let's insert the page
 
-                Dim Compar_Selection As UInt32 = 0  'Create a new multibitmap
-                Dim Compar_Container As UInt32 = 0  'Open the Tiff File in order to get the pages of 
-                Dim Actual_Page As UInt32 = 0               'Just a pointer to the locked files (Container)
+                Dim targetBitmap As UInt32 = 0  'The open file that takes the pages
+                Dim sourceBitmap As UInt32 = 0  'The open file the pages come from
+                Dim lockedPage As UInt32 = 0    'A page of the source, locked while it is copied
 
-                Compar_Selection = FreeImage.OpenMultiBitmap(Var_Filetype_Ori, FileName, False, False, True, 0)
-                Compar_Container = FreeImage.OpenMultiBitmap(Var_Filetype_New, New_Filename, False, True, True, 0)
+                targetBitmap = FreeImage.OpenMultiBitmap(Var_Filetype_Ori, FileName, False, False, True, 0)
+                sourceBitmap = FreeImage.OpenMultiBitmap(Var_Filetype_New, New_Filename, False, True, True, 0)
 
                 'Test
-                If Compar_Selection = 0 Or Compar_Container = 0 Then
-                    If Compar_Selection <> 0 Then FreeImage.CloseMultiBitmap(Compar_Selection, 0)
-                    If Compar_Container <> 0 Then FreeImage.CloseMultiBitmap(Compar_Container, 0) : Exit Sub
+                If targetBitmap = 0 Or sourceBitmap = 0 Then
+                    If targetBitmap <> 0 Then FreeImage.CloseMultiBitmap(targetBitmap, 0)
+                    If sourceBitmap <> 0 Then FreeImage.CloseMultiBitmap(sourceBitmap, 0) : Exit Sub
                 Else
 
-                    totalpages = FreeImage.GetPageCount(Compar_Container)
+                    totalpages = FreeImage.GetPageCount(sourceBitmap)
                     Dim i As Integer = 0
 
                     'Next Tests
                     If EndPage > totalpages - 1 Then
-                        FreeImage.CloseMultiBitmap(Compar_Container, 0)
-                        FreeImage.CloseMultiBitmap(Compar_Selection, 0)
+                        FreeImage.CloseMultiBitmap(sourceBitmap, 0)
+                        FreeImage.CloseMultiBitmap(targetBitmap, 0)
                         Exit Sub
                     End If
 
                     'Now Let's do Insert Page 
                     For i = StartPage To EndPage
-                        Actual_Page = FreeImage.LockPage(Compar_Container, i)
-                        FreeImage.InsertPage(Compar_Selection, Begin_At + i - StartPage, Actual_Page)
-                        FreeImage.UnlockPage(Compar_Container, Actual_Page, False)
+                        lockedPage = FreeImage.LockPage(sourceBitmap, i)
+                        FreeImage.InsertPage(targetBitmap, Begin_At + i - StartPage, lockedPage)
+                        FreeImage.UnlockPage(sourceBitmap, lockedPage, False)
                     Next
-                    FreeImage.CloseMultiBitmap(Compar_Container, 0)
-                    FreeImage.CloseMultiBitmap(Compar_Selection, 0)
+                    FreeImage.CloseMultiBitmap(sourceBitmap, 0)
+                    FreeImage.CloseMultiBitmap(targetBitmap, 0)
 
                     Managing.Delete_Annotations(ImageFileName)
 
@@ -1583,12 +1562,12 @@ Partial Public Class ImgEdit
             If Page <= N_Pages - 1 Then
 
 
-                Dim pagecont As UInt32 = 0   ' Create a new MultiBitmap
-                pagecont = FreeImage.OpenMultiBitmap(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF, FileName, False, False, True, 0)
-                FreeImage.DeletePage(pagecont, Page)
+                Dim multiBitmap As UInt32 = 0   ' The open multipage file
+                multiBitmap = FreeImage.OpenMultiBitmap(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF, FileName, False, False, True, 0)
+                FreeImage.DeletePage(multiBitmap, Page)
 
                 'Close the MultiBitmap in order to save the changes
-                FreeImage.CloseMultiBitmap(pagecont, 0)
+                FreeImage.CloseMultiBitmap(multiBitmap, 0)
 
                 Managing.Delete_Annotations(ImageFileName)
 
@@ -1632,16 +1611,16 @@ Partial Public Class ImgEdit
         If Not OriginalBitmap Is Nothing Then
 
 
-            Dim pagecont As UInt32 = 0   ' Create a new MultiBitmap
-            pagecont = FreeImage.OpenMultiBitmap(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF, ImageFileName, False, False, True, 0)
+            Dim multiBitmap As UInt32 = 0   ' The open multipage file
+            multiBitmap = FreeImage.OpenMultiBitmap(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF, ImageFileName, False, False, True, 0)
 
             'Test
-            If pagecont = 0 Then Exit Sub
+            If multiBitmap = 0 Then Exit Sub
 
-            FreeImage.MovePage(pagecont, Selected, Target)
+            FreeImage.MovePage(multiBitmap, Selected, Target)
 
             'Close the MultiBitmap in order to save the changes
-            FreeImage.CloseMultiBitmap(pagecont, 0)
+            FreeImage.CloseMultiBitmap(multiBitmap, 0)
 
 
             Managing.Delete_Annotations(ImageFileName)
@@ -4006,52 +3985,52 @@ Partial Public Class ImgEdit
 
         If IsEditAnnotationEnabled = True Then
 
-            Dim tipo As String = ""
+            Dim typeName As String = ""
 
-            Dim markerpos As Point = gscTogoc(e.X, e.Y)
+            Dim markerpos As Point = ScreenToImage(e.X, e.Y)
 
             SelectedObject = drawingObjects.FindObjectAtPoint(markerpos)
             If SelectedObject Is Nothing Then Exit Sub
-            tipo = SelectedObject.GetType.ToString
-            If tipo Is Nothing Then Exit Sub
+            typeName = SelectedObject.GetType.ToString
+            If typeName Is Nothing Then Exit Sub
 
-            If tipo = "Annotations.TextGraphic" Then
+            If typeName = "Annotations.TextGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Note, SelectedObject)
 
             End If
 
-            If tipo = "Annotations.StampGraphic" Then
+            If typeName = "Annotations.StampGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Stamp, SelectedObject)
 
             End If
 
-            If tipo = "Annotations.HighlightGraphic" Then
+            If typeName = "Annotations.HighlightGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Highlight, SelectedObject)
 
             End If
 
-            If tipo = "Annotations.HideGraphic" Then
+            If typeName = "Annotations.HideGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Hide, SelectedObject)
 
             End If
 
-            If tipo = "Annotations.EllipseGraphic" Then
+            If typeName = "Annotations.EllipseGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Elipse, SelectedObject)
 
             End If
 
-            If tipo = "Annotations.LineGraphic" Then
+            If typeName = "Annotations.LineGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Line, SelectedObject)
 
             End If
 
-            If tipo = "Annotations.ArrowGraphic" Then
+            If typeName = "Annotations.ArrowGraphic" Then
 
                 RaiseEvent Annotations_EditStatus(Annotation_Type.Arrow, SelectedObject)
 
@@ -4067,7 +4046,7 @@ Partial Public Class ImgEdit
         ' Mouse down test.   Start operations based on what is being done.
         ' The right button ends the editing away from the annotations; on one it turns it.
         If ((e.Button = Windows.Forms.MouseButtons.Right) AndAlso _
-            Me.IsEditAnnotationEnabled AndAlso drawingObjects.FindObjectAtPoint(gscTogoc(e.X, e.Y)) Is Nothing) Then
+            Me.IsEditAnnotationEnabled AndAlso drawingObjects.FindObjectAtPoint(ScreenToImage(e.X, e.Y)) Is Nothing) Then
             Me.IsEditAnnotationEnabled = False
             selectionDragging = False
             Me.Invalidate()
@@ -4075,7 +4054,7 @@ Partial Public Class ImgEdit
 
         If Me.IsEditAnnotationEnabled Then
             ' Editing an annotation object
-            Dim markerpos As Point = gscTogoc(e.X, e.Y)
+            Dim markerpos As Point = ScreenToImage(e.X, e.Y)
 
             SelectedObject = drawingObjects.FindObjectAtPoint(markerpos)
             Me.Invalidate()
@@ -4124,7 +4103,7 @@ Partial Public Class ImgEdit
 
                     screen_ann_x_Start = e.X - Px
                     screen_ann_y_Start = e.Y - Py
-                    Dim markerpos As Point = gscTogoc(e.X, e.Y)
+                    Dim markerpos As Point = ScreenToImage(e.X, e.Y)
                     ann_x_Start = markerpos.X
                     ann_y_Start = markerpos.Y
                     NewAnnotationEnabled = True
@@ -4145,7 +4124,7 @@ Partial Public Class ImgEdit
         If IsNewAnnotation = True Then
             If NewAnnotationEnabled = True Then
 
-                Dim markerpos As Point = gscTogoc(e.X, e.Y)
+                Dim markerpos As Point = ScreenToImage(e.X, e.Y)
 
                 screen_ann_x_Final = e.X - Px
                 screen_ann_y_Final = e.Y - Py
@@ -4164,7 +4143,7 @@ Partial Public Class ImgEdit
 
 
         If Me.IsEditAnnotationEnabled Then
-            Dim markerpos As Point = gscTogoc(e.X, e.Y)
+            Dim markerpos As Point = ScreenToImage(e.X, e.Y)
             If ((Not Me.m_SelectedObject Is Nothing)) Then
                 If Me.DraggingAnnotations Then
                     ' dragging the current object
@@ -4331,33 +4310,33 @@ Partial Public Class ImgEdit
         g.FillRectangle(sBrush, drawRect)
     End Sub
 
-    Private Function gscTogoc(ByVal gsPT As Point) As Point
-        Dim goPT As Point ' Unzoomed point
-        goPT.X = (gsPT.X - Me.AutoScrollPosition.X) / Zoom
-        goPT.Y = (gsPT.Y - Me.AutoScrollPosition.Y) / Zoom
-        Return goPT
+    Private Function ScreenToImage(ByVal screenPoint As Point) As Point
+        Dim imagePoint As Point ' Unzoomed point
+        imagePoint.X = (screenPoint.X - Me.AutoScrollPosition.X) / Zoom
+        imagePoint.Y = (screenPoint.Y - Me.AutoScrollPosition.Y) / Zoom
+        Return imagePoint
     End Function
 
-    Private Function gscTogoc(ByVal X As Integer, ByVal Y As Integer) As Point
-        Dim goPT As Point ' Unzoomed point
-        goPT.X = (X - Px) / Zoom
-        goPT.Y = (Y - Py) / Zoom
-        Return goPT
+    Private Function ScreenToImage(ByVal X As Integer, ByVal Y As Integer) As Point
+        Dim imagePoint As Point ' Unzoomed point
+        imagePoint.X = (X - Px) / Zoom
+        imagePoint.Y = (Y - Py) / Zoom
+        Return imagePoint
     End Function
 
-    Private Function gocTogsc(ByVal goPT As Point) As Point
-        Dim gsPT As Point ' Zoomed point
-        gsPT.X = goPT.X * Zoom
-        gsPT.Y = goPT.Y * Zoom
+    Private Function ImageToScreen(ByVal imagePoint As Point) As Point
+        Dim screenPoint As Point ' Zoomed point
+        screenPoint.X = imagePoint.X * Zoom
+        screenPoint.Y = imagePoint.Y * Zoom
 
-        Return gsPT
+        Return screenPoint
     End Function
-    Private Function gocTogsc(ByVal X As Integer, ByVal Y As Integer) As Point
-        Dim gsPT As Point ' Zoomed point
-        gsPT.X = X * Zoom
-        gsPT.Y = Y * Zoom
+    Private Function ImageToScreen(ByVal X As Integer, ByVal Y As Integer) As Point
+        Dim screenPoint As Point ' Zoomed point
+        screenPoint.X = X * Zoom
+        screenPoint.Y = Y * Zoom
 
-        Return gsPT
+        Return screenPoint
     End Function
 
 #End Region
@@ -4402,12 +4381,12 @@ Partial Public Class ImgEdit
 
     Private Sub DeleteSelectedObject()
         ' Deletes the currently selected object from the surface
-        Dim objj As Annotations.GraphicObject = SelectedObject
-        If (Not (objj Is Nothing)) Then
-            If (drawingObjects.Contains(objj)) Then
-                drawingObjects.Remove(objj)
+        Dim graphic As Annotations.GraphicObject = SelectedObject
+        If (Not (graphic Is Nothing)) Then
+            If (drawingObjects.Contains(graphic)) Then
+                drawingObjects.Remove(graphic)
                 SelectedObject = Nothing
-                objj.Container = Nothing
+                graphic.Container = Nothing
                 Me.Invalidate()
                 Me.UpdateAnnotations(SelectedPage, drawingObjects)
 
