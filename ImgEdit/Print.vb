@@ -18,11 +18,11 @@ Friend Class Print
     ''' Zero-based index of the page printed next; it indexes the frame, the edited bitmap and the
     ''' annotation list, and goes up by one per printed page.
     ''' </summary>
-    Private PageCount As Integer = 0
+    Private PageIndex As Integer = 0
     Private Img As System.Drawing.Image
     Private NPages As Integer = 0
     Private PrintPage As Boolean = False
-    Private w_Ann As Boolean = False
+    Private WithAnnotations As Boolean = False
 #End Region
 
 #Region "Subs"
@@ -34,8 +34,8 @@ Friend Class Print
     Friend Sub PrintImage(ByVal N_Pages As Integer, ByVal With_Ann As Boolean, Optional ByVal Page As Integer = 0)
         Try
             NPages = N_Pages
-            PageCount = Page
-            w_Ann = With_Ann
+            PageIndex = Page
+            WithAnnotations = With_Ann
             ShowPrintDialog()
         Catch ex As Exception
         End Try
@@ -90,32 +90,32 @@ Friend Class Print
             If Img IsNot Nothing Then Img.Dispose()
 
             If NPages > 0 Then ' in case more than one frame exists
-                ' The frame must be selected before copying so that the page at PageCount is used.
-                OriginalBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, PageCount)
+                ' The frame must be selected before copying so that the page at PageIndex is used.
+                OriginalBitmap.SelectActiveFrame(Imaging.FrameDimension.Page, PageIndex)
                 ' A Nothing entry means the page was not edited, so the original frame is printed.
-                If arrManagment.Item(PageCount) Is Nothing Then
+                If arrManagment.Item(PageIndex) Is Nothing Then
                     ' Under Mono a clone holds every frame and shows the first: the page is copied, and a
                     ' frame with no resolution takes Windows' 96 dpi, as GetSpecificPage does.
-                    Img = New Manager.clsImgManager(Me).GetSpecificPage(OriginalBitmap, PageCount)
+                    Img = New Manager.clsImgManager(Me).GetSpecificPage(OriginalBitmap, PageIndex)
                 Else
-                    Img = CType(arrManagment.Item(PageCount).clone, System.Drawing.Image)
+                    Img = CType(arrManagment.Item(PageIndex).clone, System.Drawing.Image)
                 End If
 
-                If w_Ann Then
-                    If arrAnnotations.Item(PageCount) IsNot Nothing Then
+                If WithAnnotations Then
+                    If arrAnnotations.Item(PageIndex) IsNot Nothing Then
                         ' Annotations are drawn only when the page has at least one object.
-                        If arrAnnotations.Item(PageCount).count > 0 Then
+                        If arrAnnotations.Item(PageIndex).count > 0 Then
                             Img = bAnnotations(CType(Img, Bitmap))
                         End If
                     End If
                 End If
 
             Else ' in case only one page
-                ' Single page path: PageCount indexes the annotation list, the page handed to PrintImage.
+                ' Single page path: PageIndex indexes the annotation list, the page handed to PrintImage.
                 Img = CType(DisplayedBitmap.Clone, System.Drawing.Image)
-                If w_Ann Then
-                    If arrAnnotations.Item(PageCount) IsNot Nothing Then
-                        If arrAnnotations.Item(PageCount).count > 0 Then
+                If WithAnnotations Then
+                    If arrAnnotations.Item(PageIndex) IsNot Nothing Then
+                        If arrAnnotations.Item(PageIndex).count > 0 Then
                             Img = bAnnotations(CType(Img, Bitmap))
                         End If
                     End If
@@ -129,10 +129,10 @@ Friend Class Print
             e.Graphics.DrawImage(Img, 0, 0) ' writes the page to the object
 
             '   writes the page to the printer
-            PageCount += 1
+            PageIndex += 1
             ' Example: NPages = 3 gives pages 0, 1 and 2, and the check after page 2 stops
             ' printing. NPages = 0 prints one page.
-            If PageCount < NPages Then
+            If PageIndex < NPages Then
                 PrintPage = True
             Else
                 PrintPage = False
@@ -151,7 +151,7 @@ Friend Class Print
         ' Explicit pixel width and height stop the source DPI from rescaling the page on the new
         ' bitmap.
         g.DrawImage(bm, 0, 0, bm.Width, bm.Height)
-        With (arrAnnotations.Item(PageCount))
+        With (arrAnnotations.Item(PageIndex))
             ' The annotations are matched to the DPI of the surface they are drawn on.
             .HorizontalResolution = g.DpiX
             .VerticalResolution = g.DpiY
