@@ -128,9 +128,7 @@ Public Class clsImgManager
 
         Get
 
-            Dim sReturnMimeType As String = ""
-            sReturnMimeType = MimeTypeFromImageFormat(bmImage.RawFormat)
-            Return sReturnMimeType
+            Return MimeTypeFromImageFormat(bmImage.RawFormat)
 
         End Get
 
@@ -140,10 +138,9 @@ Public Class clsImgManager
 
         Get
 
-            Dim sPagesCount As Integer = 1
-            sPagesCount = GetPagesCount(bmImage)
+            Dim pagesCount As Integer = GetPagesCount(bmImage)
             ' Any count other than 1, including 0, is reported as multipage.
-            If sPagesCount = 1 Then Return False Else Return True
+            If pagesCount = 1 Then Return False Else Return True
 
 
         End Get
@@ -183,13 +180,11 @@ Public Class clsImgManager
 
     Public Function GetPagesCount(ByVal Imagem As Image) As Integer
 
-        Dim page_count As Integer = 0
         ' The frame count is taken along the first frame dimension only. A plain single-frame
         ' image gives 1.
         Dim C_guid As System.Guid = Imagem.FrameDimensionsList(0)
         Dim c_FrameDimension As New System.Drawing.Imaging.FrameDimension(C_guid)
-        page_count = Imagem.GetFrameCount(c_FrameDimension)
-        Return page_count
+        Return Imagem.GetFrameCount(c_FrameDimension)
 
     End Function
 
@@ -205,8 +200,7 @@ Public Class clsImgManager
 
         'Check file format and Save File
         If CurrentFormat = OutputFormatEnum.TIF Then
-            Dim TifCount As Integer = 1
-            TifCount = GetPagesCount(FImage)
+            Dim TifCount As Integer = GetPagesCount(FImage)
             ' A one-page TIFF goes through the single-page path; only that path receives s_Page.
             If TifCount = 1 Then
                 SaveSinglePageTiffFile(FileName, FImage, Compression, s_Page)
@@ -240,7 +234,7 @@ Public Class clsImgManager
 
         Dim frame As Integer = 0
         Dim page As System.Drawing.Image = Nothing
-        Dim SwitchMemory As System.Drawing.Image = Nothing
+        Dim firstPage As System.Drawing.Image = Nothing
 
         For frame = 0 To N_Pages - 1
 
@@ -269,10 +263,10 @@ Public Class clsImgManager
             If frame = 0 Then
 
                 ' set-up for a multiframe tiff.
-                SwitchMemory = page
+                firstPage = page
                 ' The save of the first page writes the file. Each later page is appended to
                 ' it by TiffPages.Append: Mono's GDI+ has no SaveAdd.
-                TiffPages.Save(Filename, SwitchMemory, Compression)
+                TiffPages.Save(Filename, firstPage, Compression)
 
             Else
 
@@ -303,9 +297,9 @@ Public Class clsImgManager
             page = Nothing
         End If
 
-        If Not (SwitchMemory Is Nothing) Then
-            SwitchMemory.Dispose()
-            SwitchMemory = Nothing
+        If Not (firstPage Is Nothing) Then
+            firstPage.Dispose()
+            firstPage = Nothing
         End If
 
 
@@ -344,10 +338,10 @@ Public Class clsImgManager
         Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
         Dim myEncoderParameter As New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, CLng(Quality))
         myEncoderParameters.Param(0) = myEncoderParameter
-        Dim jgpEncoder() As System.Drawing.Imaging.ImageCodecInfo = System.Drawing.Imaging.ImageCodecInfo.GetImageDecoders()
+        Dim codecs() As System.Drawing.Imaging.ImageCodecInfo = System.Drawing.Imaging.ImageCodecInfo.GetImageDecoders()
 
         ' The encoder is picked by its position in the decoder list, not by MIME type.
-        jpgImage.Save(Filename, jgpEncoder(1), myEncoderParameters)
+        jpgImage.Save(Filename, codecs(1), myEncoderParameters)
         Save_Annotations(Filename)
     End Function
 
@@ -381,27 +375,27 @@ Public Class clsImgManager
         ' The list is rebuilt on every save, so Delete_Annotations only sees the side files from
         ' the most recent save.
         arrAnnotations_Filename.Clear()
-        Dim Fi As System.IO.FileStream
-        Dim B As System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim stream As System.IO.FileStream
+        Dim formatter As System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
         For x = 0 To arrAnnotations.Count - 1
             If Not arrAnnotations.Item(x) Is Nothing Then
                 ' Entries are late-bound and must expose Count. Non-empty ones must also be
                 ' serializable by BinaryFormatter.
                 If arrAnnotations.Item(x).count > 0 Then
-                    B = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+                    formatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
                     ' The file is named after the list index, e.g. entry 2 of "scan.tif" goes to
                     ' "scan.tif.an2". Skipped entries leave gaps in the numbering, but the index
                     ' still matches the page position.
-                    Fi = New System.IO.FileStream(Filename & ".an" & x, IO.FileMode.Create, IO.FileAccess.ReadWrite)
+                    stream = New System.IO.FileStream(Filename & ".an" & x, IO.FileMode.Create, IO.FileAccess.ReadWrite)
                     Try
-                        B.Serialize(Fi, arrAnnotations.Item(x))
-                        Fi.Flush()
+                        formatter.Serialize(stream, arrAnnotations.Item(x))
+                        stream.Flush()
                     Finally
-                        Fi.Close()
+                        stream.Close()
                     End Try
-                    Fi.Dispose()
-                    Fi = Nothing
-                    B = Nothing
+                    stream.Dispose()
+                    stream = Nothing
+                    formatter = Nothing
 
                     arrAnnotations_Filename.Add(Filename & ".an" & x)
                 End If
