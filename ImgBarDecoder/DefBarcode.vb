@@ -871,14 +871,17 @@ Class DefBarcode
 
     ''' <summary>
     ''' Decodes Code 93 with the same scan as DecodeNarrow: six-element symbols after the start,
-    ''' with the stop read once six or fewer elements remain. The two characters before the stop
-    ''' are the check characters, which are no part of the text.
+    ''' with the stop read once six or fewer elements remain. The last two symbols before the stop
+    ''' are the check characters, whose text (three characters for a shift symbol) is no part of
+    ''' the text.
     ''' </summary>
     Friend Function Decode93(ByVal symbol As String, ByVal offset As Integer) As String
         Dim bar As BarcodeSymbols = Nothing
         Dim strSymbol As New StringBuilder
         Dim current As Integer
         Dim symb As String
+        Dim lastlen As Integer = 0
+        Dim checklen As Integer = 0
         current = offset
         If symbol.Length < MinBarCount Then Return ""
         symb = symbol.Substring(current, StartSymbolA.Encoding.Length)
@@ -893,6 +896,12 @@ Class DefBarcode
                 If bar Is Nothing Then
                     Return ""
                 Else
+                    ' The start pattern of the stop adds no text and leaves the check lengths as
+                    ' they are.
+                    If bar.Text <> "" Then
+                        checklen = lastlen + bar.Text.Length
+                        lastlen = bar.Text.Length
+                    End If
                     strSymbol.Append(bar.Text)
                     current += bar.Encoding.Length
                 End If
@@ -902,7 +911,7 @@ Class DefBarcode
                 If bar Is Nothing Then
                     Return ""
                 Else
-                    Return If(strSymbol.Length > 2, strSymbol.ToString(0, strSymbol.Length - 2), "")
+                    Return If(strSymbol.Length > checklen, strSymbol.ToString(0, strSymbol.Length - checklen), "")
                 End If
             Else
                 Return ""

@@ -30,6 +30,7 @@ Public Class BarcodeReaderTests
                 New Object() {"code11.png", Barcode_Type.Code11, "123-4552"},
                 New Object() {"code39.png", Barcode_Type.Code39, "BAR39"},
                 New Object() {"code93.png", Barcode_Type.Code93, "CODE93"},
+                New Object() {"code93x.png", Barcode_Type.Code93, "CODE93X"},
                 New Object() {"code128.png", Barcode_Type.Code128, "Code128"},
                 New Object() {"ean8.png", Barcode_Type.EAN8, "96385074"},
                 New Object() {"ean13.png", Barcode_Type.EAN13, "5901234123457"},
